@@ -486,6 +486,6 @@ For n = 1 To mJmaxcl(Lrx, Mcomp)
         Z(ll4, l8) = Z(ll4, l8) + coef * Stoica(Lrx, l5, Mcomp)
     Next k
 Next n
-vlig = Log10(alk)
+vlig = modGuess.Log10(alk)
 End Sub
 End Module
