@@ -549,10 +549,10 @@ CLOSEDLOOP:
         xgj = Math.Sqrt(Xmu)
         If Kkdav = 3 Then
             ws = 0
-            For x = 1 To wsh
+            For x = 1 To Nn(1) + Nn(2)
                 ws = ws + C(x)
                 If Spcz(x) > 0 Then
-                    For r = 1 To wsh
+                    For r = 1 To Nn(1) + Nn(2)
                         If Spcz(r) < 0 Then sitsum = sitsum + Sitparam(x, r) * C(x) * C(r)
                     Next r
                 End If
@@ -603,7 +603,7 @@ CLOSEDLOOP:
             funcwc = 1 - 0.017 * ws
             Gk(psit) = -Log10(funcwc)
         Else
-            Gk(psit) = 10 ^ (Math.Exp((-activity * ws) / 55.5084))
+            Gk(psit) = -Log10(Math.Exp((-activity * ws) / 55.5084))
         End If
     End Sub
 

@@ -12,25 +12,38 @@ Friend Module Run
     End Function
 
     ''' <summary>
-    ''' The calculated concentration of a species in the species listing (Type I on).
+    ''' The fields of a species' line in the species listing: ID, name, calculated mol, activity,
+    ''' log activity, gamma and new log K; from Type III on, ID, name, calculated mol, log mol,
+    ''' new log K and dH.
     ''' </summary>
-    Function Conc(ByVal lines() As String, ByVal id As Integer) As Double
+    Function Row(ByVal lines() As String, ByVal id As Integer) As String()
         Dim i As Integer = Array.IndexOf(lines, """Type I - Components of species in solution""")
         Do
             i += 1
         Loop Until lines(i).StartsWith(id & ",""")
-        Return Field(lines(i), 2)
+        Return lines(i).Split(","c)
+    End Function
+
+    Function Conc(ByVal lines() As String, ByVal id As Integer) As Double
+        Return Num(Row(lines, id)(2))
+    End Function
+
+    ''' <summary>
+    ''' The log10 of the activity coefficient of a species of Type I or II.
+    ''' </summary>
+    Function LogGamma(ByVal lines() As String, ByVal id As Integer) As Double
+        Return Math.Log10(Num(Row(lines, id)(5)))
     End Function
 
     ''' <summary>
     ''' The number after a labelled line such as "Equilibrium pH= ".
     ''' </summary>
     Function Value(ByVal lines() As String, ByVal label As String) As Double
-        Return Field(Array.Find(lines, Function(l) l.StartsWith("""" & label & """,")), 1)
+        Return Num(Array.Find(lines, Function(l) l.StartsWith("""" & label & """,")).Split(","c)(1))
     End Function
 
-    Function Field(ByVal line As String, ByVal index As Integer) As Double
-        Return Double.Parse(line.Split(","c)(index), Globalization.CultureInfo.InvariantCulture)
+    Function Num(ByVal field As String) As Double
+        Return Double.Parse(field, Globalization.CultureInfo.InvariantCulture)
     End Function
 
     ''' <summary>
