@@ -384,7 +384,7 @@ Precn:
         nncs = icount - iclean
         If Detout = 0 Then WriteLine(6, "Iterations= ", Iter, "Solid: ", Namn(ivcon), "precipitates")
         j3stor = ivcon
-        frmMain.DefInstance.lblWork.Text = "The mineral " & Namn(nnc) & " has precipitated!"
+        frmMain.DefInstance.lblWork.Text = "The mineral " & Namn(ivcon) & " has precipitated!"
         frmMain.DefInstance.lblWork.Refresh()
         Action = "precipitated"
 

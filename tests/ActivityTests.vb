@@ -57,7 +57,7 @@ Public Class ActivityTests
     <Fact>
     Public Sub FixedIonicStrengthSetsTheActivityCoefficients()
         Dim lines() As String = Problem("fixedi.dat")
-        Assert.Equal(0.1, Value(lines, "Equilibrium ionic strength(m)= "), 6)
+        Assert.Equal(0.1, Value(lines, "Equilibrium ionic strength(m)= "), 1E-6)
         Near(-4 * A * (Math.Sqrt(0.1) / (1 + Math.Sqrt(0.1)) - 0.3 * 0.1), LogGamma(lines, 150), 0.001)
     End Sub
 
@@ -69,11 +69,11 @@ Public Class ActivityTests
     <Fact>
     Public Sub TemperatureCorrectsLogK()
         Dim lines() As String = Problem("temp35.dat")
-        Assert.Equal(2.47823, Num(Row(lines, 4607320)(6)) + LogGamma(lines, 4607320), 4)
-        Assert.Equal(10.25244, Num(Row(lines, 3301400)(6)) + LogGamma(lines, 3301400), 4)
+        Assert.Equal(2.47823, Num(Row(lines, 4607320)(6)) + LogGamma(lines, 4607320), 1E-4)
+        Assert.Equal(10.25244, Num(Row(lines, 3301400)(6)) + LogGamma(lines, 3301400), 1E-4)
         Dim gypsum() As String = Array.Find(lines, Function(l) l.StartsWith("5015003,")).Split(","c)
-        Assert.Equal(4.58259, Num(gypsum(3)) - Num(gypsum(2)), 4)
+        Assert.Equal(4.58259, Num(gypsum(3)) - Num(gypsum(2)), 1E-4)
         Dim calcite() As String = Array.Find(lines, Function(l) l.StartsWith("5015000,")).Split(","c)
-        Assert.Equal(8.5431, Num(calcite(3)) - Num(calcite(2)), 4)
+        Assert.Equal(8.5431, Num(calcite(3)) - Num(calcite(2)), 1E-4)
     End Sub
 End Class

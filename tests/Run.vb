@@ -24,6 +24,18 @@ Friend Module Run
         Return lines(i).Split(","c)
     End Function
 
+    ''' <summary>
+    ''' The fields of a component's line in the mass distribution (Part 5): ID, name, dissolved,
+    ''' percent, sorbed, percent, precipitated, percent.
+    ''' </summary>
+    Function Mass(ByVal lines() As String, ByVal id As Integer) As String()
+        Dim i As Integer = Array.IndexOf(lines, """Part 5 of output file""")
+        Do
+            i += 1
+        Loop Until lines(i).StartsWith(id & ",""")
+        Return lines(i).Split(","c)
+    End Function
+
     Function Conc(ByVal lines() As String, ByVal id As Integer) As Double
         Return Num(Row(lines, id)(2))
     End Function
