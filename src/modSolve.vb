@@ -252,6 +252,7 @@ L0:
 							Else
 								Ierr = 9
 								Call Erreur()
+								Exit Sub
 							End If
 						End If
 						C(i) = 10.0# ^ Gc(i)
@@ -492,7 +493,7 @@ L4:
 				' restart.
 				If notries < 8 And Idom > 1 Then Ierr = 9 : Exit Sub
 				If jc = 0 Then 'is a column of zeros; matrix is singular
-					Ierr = 9 : Call Erreur()
+					Ierr = 9
 					Exit Sub
 				End If
 			End If
