@@ -59,7 +59,11 @@ Friend Class frmMain
             FileOpen(7, "powfunc.dat", OpenMode.Input)
             FileOpen(25, "sweep.out", OpenMode.Output)
             maind()
+            ' solve writes each row of the sweep table when the next problem starts, so the last
+            ' one is written here.
+            If PH_sweep Then WriteSweepRow()
         Finally
+            PH_sweep = False
             FileClose()
         End Try
         If Not lblWork.Text.StartsWith("Computations aborted") Then lblWork.Text = "Computations finished"

@@ -369,6 +369,10 @@ Partial Module modMaindrive
                 ' in place, so a second call converts again.
                 mDI_Start = -mDI_Start * 5040.24 / (1000 * Tempk)
                 mDI_Inc = -mDI_Inc * 5040.24 / (1000 * Tempk)
+            Else
+                ' Titrate applies the value as log{e-}, which is -pe.
+                mDI_Start = -mDI_Start
+                mDI_Inc = -mDI_Inc
             End If
         End If
 		

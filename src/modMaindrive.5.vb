@@ -490,9 +490,9 @@ CLOSEDLOOP:
             WriteLine(6, "This is the beginning of Sweep no. " & CStr(Iprob) & " in the series of " & CStr(mNprob))
 
             If mSweep = "ACTIVITY" Then
-                If i = 330 Then
+                If mIdxtitr(1) = 330 Then
                     WriteLine(6, "The fixed pH is ", mUvalue(Iprob))
-                ElseIf i = 1 Then
+                ElseIf mIdxtitr(1) = 1 Then
                     WriteLine(6, "The fixed Eh is ", mUvalue(Iprob))
                 ElseIf mUvalue2(Iprob) <> 0 And Right(Namn(ibr), 3) = "(g)" Then
                     WriteLine(6, "The fixed log activity of component " & Namn(ibr) & " is ", mUvalue2(Iprob))

@@ -205,6 +205,10 @@ Line1:  'read the data file
                 X(j) = 10 ^ Gx(j)
             End If
             Gk(i) = mUvalue(Iprob)
+            ' A swept gas is listed with the partial pressure of the point.
+            For n = 1 To Gascount
+                If Gasp_id(n) = Namn(i) Then Gaspress(n) = mUvalue2(Iprob)
+            Next n
             'apply aqueous phase array
             If Aqflag(i) > 0 And Iprob > 1 Then
                 Aqflag(i) = Aqflag(i) + mValinc
@@ -334,6 +338,32 @@ Line1:  'read the data file
                     j = Iadx
                     T(j) = T(j) + ix1 * mStotitr(n) * mVoltitrant / o
                 Next n
+            End If
+        ElseIf mMulgen = "Evaporation" Then
+            ' The point's concentration factor multiplies the original totals, which from the
+            ' second point on already carry the factor of the point before.
+            ix1 = mSweepva(Iprob)
+            If Iprob > 1 Then ix1 = ix1 / mSweepva(Iprob - 1)
+            For j = 1 To Nnn
+                T(j) = T(j) * ix1
+            Next j
+        ElseIf mMulgen = "Sweep - no increment" Then
+            ' The swept component heads the sweep table as Coname(1), H+ as "pH" and e- as "pe".
+            ' A list of totals sets its total; otherwise the value is its fixed -log activity, as
+            ' in an activity sweep.
+            For j = 1 To Nnn
+                iadyy(Idx(j))
+                If Namn(Iady) = Coname(1) Or Coname(1) = "pH" And Idx(j) = 330 Or Coname(1) = "pe" And Idx(j) = 1 Then mIdxtitr(1) = Idx(j)
+            Next j
+            iadxx(mIdxtitr(1))
+            j = Iadx
+            If mOnlymultioption = "TD" Then
+                T(j) = mSweepva(Iprob)
+            Else
+                Titrate_Findcomp(i)
+                Gx(j) = -mSweepva(Iprob)
+                X(j) = 10 ^ Gx(j)
+                Gk(i) = mSweepva(Iprob)
             End If
         End If
     End Sub

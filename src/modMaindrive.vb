@@ -82,6 +82,7 @@ Partial Module modMaindrive
         Dim doneFlag As String = "n"
         mMprob = 0
         modTorledor.Ierr = 0
+        modTorledor.Ermsg = "no"
         mStartval2 = 0
         modTorledor.DL_PermanentSurf = False
         modTorledor.DL_PermanentInt = False
@@ -338,6 +339,10 @@ Partial Module modMaindrive
         modSolve.inite()
         mNprob = 0
         mNctitr = 0
+        mStartval2 = 0
+        mDprob = 0
+        modTorledor.DI_Diagram = False
+        mOnlymultioption = Nothing
         System.Array.Clear(mIdxtitr, 0, mIdxtitr.Length)
         System.Array.Clear(mStotitr, 0, mStotitr.Length)
         System.Array.Clear(modTorledor.Stoica, 0, modTorledor.Stoica.Length)

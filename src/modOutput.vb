@@ -925,15 +925,13 @@ Nästa_tgering:
 			Else
 				WriteLine(6, "Provisional ionic strength(m)= ", xmu)
 			End If
-			' This sits inside the Detout test, so the ionic strength is stored only when the file
-			' is written.
-			If Lastime = "y" Then
-				For raux = 1 To Countess
-					If Coname(raux) = "Ionic strength" Then
-						Sweepvalue(raux) = xmu
-					End If
-				Next raux
-			End If
+		End If
+		If Lastime = "y" Then
+			For raux = 1 To Countess
+				If Coname(raux) = "Ionic strength" Then
+					Sweepvalue(raux) = xmu
+				End If
+			Next raux
 		End If
 		If Tal1(1) = 330 And Lastime = "y" Then
 			ord330 = 330

@@ -36,12 +36,29 @@ Module modSolve
 	Private mWaterratio(9, 2) As Double
 
 	''' <summary>
+	''' True once a problem of the run has been solved and its row of the sweep table is still to be
+	''' written.
+	''' </summary>
+	Public PH_sweep As Boolean
+
+	''' <summary>
+	''' Writes the sweep values and the error message of the last problem solved as a row of file 25.
+	''' </summary>
+	Sub WriteSweepRow()
+		Dim i As Integer
+		For i = 1 To Countess
+			Write(25, Sweepvalue(i))
+		Next i
+		Write(25, Ermsg)
+		Print(25, vbCrLf)
+	End Sub
+
+	''' <summary>
 	''' Newton-Raphson driver. The outer loop restarts from the snapshot taken below with stronger
 	''' damping. The inner loop runs one iteration per pass and ends on convergence, on error, or
 	''' when retries run out.
 	''' </summary>
 	Sub solve()
-		Static PH_sweep As Boolean
 		Dim Bigb As Boolean 'not used
 		Dim l, nromteer, nromte As Integer
 		Dim test As String
@@ -152,18 +169,15 @@ L0:
 					WriteLine(6, "Parameters of the component most out of balance:")
 					WriteLine(6, "Iter.", "Name", "Total mol", "Diff fxn", "Log activity", "Residual")
 				End If
-				' PH_sweep is Static, so the first call writes nothing. Later calls write the
-				' previous run's sweep values and message to file 25, then clear them.
+				' PH_sweep is False until the first solve of a run, so that call writes nothing.
+				' Later calls write the previous problem's sweep values and message to file 25,
+				' then clear them.
 				If PH_sweep Then
-					For i = 1 To Countess
-						Write(25, Sweepvalue(i))
-					Next i
-					Write(25, Ermsg)
-					Print(25, vbCrLf)
+					WriteSweepRow()
 					For i = 1 To Countess
 						Sweepvalue(i) = 0.0#
-						Ermsg = "no"
 					Next i
+					Ermsg = "no"
 				End If
 				PH_sweep = True
 			End If
