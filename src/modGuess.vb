@@ -2361,7 +2361,7 @@ act_coef_P3:
                     If idy(Ianp) > 1210 And idy(Ianp) < 1299 Then GoTo 1500
                     If idy(Ianp) = 1101 Then GoTo 1500
                     If idy(Ianp) >= 11000000 And idy(Ianp) <= 12999999 Then GoTo 1500
-                    If Not mIdypass(Ianp) Then GoTo 1550
+                    If Not mIdypass(Ianp) Then GoTo 1500
                     'check for 2:1 or 1:2 interactions
                     If ((spcz(Ij) > 0 And spcz(Ianp) > 0) Or (spcz(Ij) < 0 And spcz(Ianp) < 0)) Or spcz(Ij) = 0 Or spcz(Ianp) = 0 Then
                         ' Like-charged pairs and pairs with a neutral partner get no interaction.

@@ -231,6 +231,8 @@ Partial Module modMaindrive
 
         If SC_Numads > 0.5 And SC_Iabq(1) > 0 Then
             Call SC_ReadAdsorptionParam(essaiDL_complexadsorption, DL_Datbase)
+            ' A surface that fails its checks has been reported, and its remaining records are unread.
+            If Ierr = 4 Then Exit Sub
         End If
 
 

@@ -943,7 +943,8 @@ Partial Module modMaindrive
                 iadyy2(idum(dum))
                 irow = Iady
                 k = j
-                If irow <> k Then
+                ' An id that got no row (a component missing) has nothing to move.
+                If irow <> k And irow <> 0 Then
                     exrow(irow, k)
                 End If
             Next j

@@ -51,6 +51,17 @@ Public Class ActivityTests
     End Sub
 
     ''' <summary>
+    ''' Surface components listed before the ions take no part in SIT, and Cu+2, which
+    ''' sit_eta.txt lacks, still gets the 2:1 default of 0.2 with Cl-.
+    ''' </summary>
+    <Fact>
+    Public Sub SitDefaultsReachPastSurfaceComponents()
+        Dim lines() As String = Problem("sit_surface.dat")
+        Dim s As Double = Math.Sqrt(Value(lines, "Equilibrium ionic strength(m)= "))
+        Near(-4 * A * s / (1 + 1.5 * s) + 0.2 * (Conc(lines, 180) + Conc(lines, 3300020)), LogGamma(lines, 231), 0.001)
+    End Sub
+
+    ''' <summary>
     ''' With Fions 0.1 the Davies coefficients are those at I = 0.1, although the solution's own
     ''' ionic strength is about 0.007.
     ''' </summary>

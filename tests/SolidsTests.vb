@@ -35,6 +35,17 @@ Public Class SolidsTests
     End Sub
 
     ''' <summary>
+    ''' With a surface in the problem, the fixed species are reordered; gypsum, whose SO4-2 is
+    ''' not a component, gets no row, and calcite must keep its own.
+    ''' </summary>
+    <Fact>
+    Public Sub InfiniteSolidKeepsItsRowBesideASurface()
+        Dim lines() As String = Problem("solid_surface.dat")
+        Assert.Equal(-8.48, LogActivity(lines, 150) + LogActivity(lines, 140), 0.001)
+        Assert.Equal(8, Value(lines, "Equilibrium pH= "), 0.000001)
+    End Sub
+
+    ''' <summary>
     ''' CO2 (g) at log p = -3.5: log a(H2CO3*) = 16.681 - 18.149 - 3.5.
     ''' </summary>
     <Fact>
