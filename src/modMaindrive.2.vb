@@ -74,6 +74,7 @@ Partial Module modMaindrive
         DL_Datbase = False
         mCalledfromintype = False
         DL_PermanentSurf = False
+        DL_PermanentInt = False
 
 
         ' CLEARING MEMORY

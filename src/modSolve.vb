@@ -1461,6 +1461,7 @@ L4:
 		Array.Clear(mSigb, 0, mSigb.Length)
 		Array.Clear(mSigd, 0, mSigd.Length)
 		Array.Clear(mSigddl, 0, mSigddl.Length)
+		Array.Clear(mSigrest, 0, mSigrest.Length)
 		Erase mGka
 		For i = 1 To 7
 			mShapecorr(i) = 1.0#
