@@ -343,6 +343,8 @@ Partial Module modMaindrive
         mDprob = 0
         modTorledor.DI_Diagram = False
         mOnlymultioption = Nothing
+        modTorledor.Isodatabase = Nothing
+        modTorledor.Isomodeltype = Nothing
         System.Array.Clear(mIdxtitr, 0, mIdxtitr.Length)
         System.Array.Clear(mStotitr, 0, mStotitr.Length)
         System.Array.Clear(modTorledor.Stoica, 0, modTorledor.Stoica.Length)
