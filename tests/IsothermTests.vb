@@ -13,7 +13,7 @@ Public Class IsothermTests
     ''' </summary>
     <Fact>
     Public Sub LangmuirFreundlich()
-        Dim lines() As String = Problem("iso_lf.dat")
+        Dim lines() As String = Problem("isotherm_lf.dat")
         Dim ka As Double = (10 ^ 4.5 * Activity(lines, 231)) ^ 0.6
         Near(0.0001 * ka / (1 + ka), Conc(lines, 13112310), 0.0001)
     End Sub
@@ -24,7 +24,7 @@ Public Class IsothermTests
     ''' </summary>
     <Fact>
     Public Sub Nica()
-        Dim lines() As String = Problem("iso_nica.dat")
+        Dim lines() As String = Problem("isotherm_nica.dat")
         Dim h As Double = (10 ^ 4 * Activity(lines, 330)) ^ 0.8, cu As Double = (10 ^ 2.5 * Activity(lines, 231)) ^ 0.5
         Dim s As Double = h + cu
         Near(0.5 / 0.8 * 0.0001 * cu / s * s ^ 0.6 / (1 + s ^ 0.6), Conc(lines, 13212310), 0.0001)
@@ -35,7 +35,7 @@ Public Class IsothermTests
     ''' </summary>
     <Fact>
     Public Sub Temkin()
-        Dim lines() As String = Problem("iso_temkin.dat")
+        Dim lines() As String = Problem("isotherm_temkin.dat")
         Near(0.00001 * Math.Log(Activity(lines, 231)) + 0.001, Conc(lines, 13012310), 0.0001)
     End Sub
 
@@ -44,13 +44,13 @@ Public Class IsothermTests
     ''' </summary>
     <Fact>
     Public Sub IsothermDatabaseStaysWithItsProblem()
-        Dim lines() As String = Problem("iso_then_example.dat")
+        Dim lines() As String = Problem("isotherm_then_example.dat")
         Assert.DoesNotContain(lines, Function(l) l.Contains("SPECIES IGNORED"))
     End Sub
 
     <Fact>
     Public Sub MissingIsothermDatabaseEndsWithError14()
-        Dim lines() As String = Problem("iso_error14.dat")
+        Dim lines() As String = Problem("isotherm_error14.dat")
         Assert.Contains("""****ERROR CODE: 14""", lines)
         Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
     End Sub
