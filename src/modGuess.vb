@@ -1897,13 +1897,13 @@ Module modGuess
                         ' DOM species count through GAU_Domr only when their charge is variable.
                         If idy(i) >= 144 And idy(i) <= 149 Then
                             If GAU_Domchrg = "VARIABLE" Then
-                                Y = C(i) / GAU_Domr
+                                Y = C(i) / GAU_Domr : junk2 = spcz(i)
                             Else
                                 GoTo ISnotdom
                             End If
                         ElseIf idy(i) >= [on] And idy(i) <= ISsifi Then
                             If GAU_Domchrg = "VARIABLE" Then
-                                Y = C(i) / GAU_Domr
+                                Y = C(i) / GAU_Domr : junk2 = spcz(i)
                             Else
                                 GoTo ISnotdom
                             End If
