@@ -175,6 +175,7 @@ Line1:  'read the data file
             iadxx(ido(n))
             modTorledor.a(i, Iadx) = CSng(coef(n))
         Next
+        GoTo Line1
     End Sub
     '--------------------------------------------------------------------------------------
     'Titrate
