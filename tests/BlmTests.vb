@@ -9,7 +9,7 @@ Public Class BlmTests
     ''' </summary>
     <Fact>
     Public Sub CopperOnTheBioticLigandFollowsTheConstants()
-        Dim lines() As String = Problem("blm.dat")
+        Dim lines() As String = Problem("biotic.dat")
         Dim a As Func(Of Integer, Double) = Function(id) Num(Row(lines, id)(3))
         Dim cu As Double = 10 ^ 7.4 * a(231)
         Dim sum As Double = 1 + cu + 10 ^ 3.6 * (a(150) + a(460)) + 10 ^ 3 * a(500) + 10 ^ 5.4 * a(330)
@@ -18,7 +18,7 @@ Public Class BlmTests
 
     <Fact>
     Public Sub MissingBlmDatabaseEndsWithError14()
-        Dim lines() As String = Problem("blm_error14.dat")
+        Dim lines() As String = Problem("biotic_error14.dat")
         Assert.Contains("""****ERROR CODE: 14""", lines)
         Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
     End Sub
