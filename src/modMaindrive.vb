@@ -345,6 +345,7 @@ Partial Module modMaindrive
         mOnlymultioption = Nothing
         modTorledor.Isodatabase = Nothing
         modTorledor.Isomodeltype = Nothing
+        modTorledor.NICA_Susp = False
         System.Array.Clear(mIdxtitr, 0, mIdxtitr.Length)
         System.Array.Clear(mStotitr, 0, mStotitr.Length)
         System.Array.Clear(modTorledor.Stoica, 0, modTorledor.Stoica.Length)

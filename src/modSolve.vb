@@ -1448,6 +1448,7 @@ L4:
 	Sub inite()
 		Dim i As Integer
 		Array.Clear(SC_Solcon, 0, SC_Solcon.Length)
+		Array.Clear(SC_Solcon2, 0, SC_Solcon2.Length)
 		Array.Clear(SC_Ssa, 0, SC_Ssa.Length)
 		Array.Clear(SC_Cap1, 0, SC_Cap1.Length)
 		Array.Clear(SC_Cap2, 0, SC_Cap2.Length)
@@ -1882,9 +1883,9 @@ L4:
 								Brie = C(plaa1) * 10 ^ Gamma(plaa1)
 							Else
 								If idx = 1343 Or idx = 1344 Or idx = 1353 Or idx = 1354 Then
-									dem = C(DL_Diffuseplace2(plaa1))
+									dem = C(DL_Donnanrow(DL_Diffuseplace2(plaa1), idx))
 								Else
-									dem = C(DL_Diffuseplace(plaa1))
+									dem = C(DL_Donnanrow(DL_Diffuseplace(plaa1), idx))
 								End If
 								doj = C(plaa1) * 10 ^ Gamma(plaa1)
 								Brie = dem * inju
@@ -1901,9 +1902,9 @@ L4:
 								Brie = C(plaa) * 10 ^ Gamma(plaa)
 							Else
 								If idx = 1343 Or idx = 1344 Or idx = 1353 Or idx = 1354 Then
-									dem = C(DL_Diffuseplace2(plaa))
+									dem = C(DL_Donnanrow(DL_Diffuseplace2(plaa), idx))
 								Else
-									dem = C(DL_Diffuseplace(plaa))
+									dem = C(DL_Donnanrow(DL_Diffuseplace(plaa), idx))
 								End If
 								doj = C(plaa) * 10 ^ Gamma(plaa)
 								Brie = dem * inju
@@ -1932,18 +1933,18 @@ L4:
 			Else
 				If Iso_ncomp(i) = 1 Then
 					If komi = 1343 Or komi = 1344 Or komi = 1353 Or komi = 1354 Then
-						dem = C(DL_Diffuseplace2(plaa2))
+						dem = C(DL_Donnanrow(DL_Diffuseplace2(plaa2), komi))
 					Else
-						dem = C(DL_Diffuseplace(plaa2))
+						dem = C(DL_Donnanrow(DL_Diffuseplace(plaa2), komi))
 					End If
 					x2 = C(plaa2) * 10 ^ Gamma(plaa2)
 					dam = C(plaa2)
 					xact = dem * inju
 				ElseIf Iso_ncomp(i) = 2 Then
 					If komi = 1343 Or komi = 1344 Or komi = 1353 Or komi = 1354 Then
-						dem = C(DL_Diffuseplace2(plaa))
+						dem = C(DL_Donnanrow(DL_Diffuseplace2(plaa), komi))
 					Else
-						dem = C(DL_Diffuseplace(plaa))
+						dem = C(DL_Donnanrow(DL_Diffuseplace(plaa), komi))
 					End If
 					x2 = C(plaa) * 10 ^ Gamma(plaa)
 					dam = C(plaa)
@@ -2030,6 +2031,21 @@ L4:
 			v = Log10(diffco) - Log10(hold4) - Log10(brie2) + Gk(i) - Gk_Orig(i)
 		End If
 	End Sub
+
+	''' <summary>
+	''' The row of the Donnan species that site komi sees for the ion of the Donnan species at row d:
+	''' the counter-ion databases number them 1000 times 6 for fulvic acid (1341, 1342), 7 for humic
+	''' acid (1351, 1352), 8 and 9 for their solid parts (1343, 1344 and 1353, 1354) above the ion's
+	''' own id.
+	''' </summary>
+	Function DL_Donnanrow(ByVal d As Integer, ByVal komi As Integer) As Integer
+		Dim phase As Integer = 6
+		If komi = 1351 Or komi = 1352 Then phase = 7
+		If komi = 1343 Or komi = 1344 Then phase = 8
+		If komi = 1353 Or komi = 1354 Then phase = 9
+		iadyy(1000 * phase + Idy(d) Mod 1000)
+		DL_Donnanrow = Iady
+	End Function
 
 	Sub SHM_Gelcharge(ByRef nc As Integer)
 		' calculates the gel surface charge from the number of moles
