@@ -1,0 +1,65 @@
+''' <summary>
+''' Job 20: the Stockholm Humic Model with shm_fa.txt, shm_ha.txt, shm_sites.txt, shm_fa.dat and
+''' shm_ha.dat, 10 mg/L of each humic substance, 1 uM Cu+2, pH 5. The dissociated sites are
+''' checked against the model: for each of the eight sites j, c = K(j) c(site j) / a(H+) times
+''' 10^(psi0 / (ln 10 RT/F)), with log K(j) = log K - dpK (2j - 5)/6 for the carboxylic sites
+''' (j 1 to 4) and log K - dpK (2j - 13)/6 for the phenolic ones, and psi0 of the humic surface.
+''' </summary>
+Public Class HumicModelTests
+
+    Function LogK(ByVal carboxylic As Double, ByVal phenolic As Double, ByVal spread1 As Double, ByVal spread2 As Double) As Double()
+        Return Enumerable.Range(1, 8).Select(Function(j) If(j <= 4, carboxylic - spread1 * (2 * j - 5) / 6, phenolic - spread2 * (2 * j - 13) / 6)).ToArray()
+    End Function
+
+    ReadOnly Fulvic() As Double = LogK(-3.24, -9.52, 3.46, 3.51)
+    ReadOnly Humic() As Double = LogK(-4.1, -8.8, 3.5, 3.5)
+
+    ''' <summary>
+    ''' The free concentration of a site component in the component table; the species listing
+    ''' merges the sites of one name.
+    ''' </summary>
+    Function Free(ByVal lines() As String, ByVal id As Integer) As Double
+        Return Num(Array.Find(lines, Function(l) l.StartsWith(id & ",""")).Split(","c)(3))
+    End Function
+
+    ''' <summary>
+    ''' The dissociated sites (mol/L) of a humic surface whose site components are first + 0..7.
+    ''' </summary>
+    Function Dissociated(ByVal lines() As String, ByVal first As Integer, ByVal k() As Double, ByVal surface As Integer) As Double
+        Dim psi0 As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(surface).Split(","c)(1))
+        Dim factor As Double = 10 ^ (psi0 / (Math.Log(10) * 8.314 * 298.16 / 96487)) / Num(Row(lines, 330)(3))
+        Return Enumerable.Range(0, 8).Sum(Function(j) 10 ^ k(j) * Free(lines, first + j) * factor)
+    End Function
+
+    <Fact>
+    Public Sub FulvicAcid()
+        Dim lines() As String = Problem("humic_fa.dat")
+        Near(Dissociated(lines, 1111, Fulvic, 0), Conc(lines, 11113301), 0.0001)
+    End Sub
+
+    <Fact>
+    Public Sub FulvicAndHumicAcid()
+        Dim lines() As String = Problem("humic_fa_ha.dat")
+        Near(Dissociated(lines, 1111, Fulvic, 0), Conc(lines, 11113301), 0.0001)
+        Near(Dissociated(lines, 1211, Humic, 1), Conc(lines, 12113301), 0.0001)
+    End Sub
+
+    ''' <summary>
+    ''' In suspension the dissolved humic matter (surface 6) takes its constants from the
+    ''' dissolved fulvic and humic acid weighted by their sites, 0.005 g/L x 7.13 and x 4.99 mmol/g.
+    ''' </summary>
+    <Fact>
+    Public Sub Suspension()
+        Dim lines() As String = Problem("humic_susp.dat")
+        Dim w As Double = 7.13 / (7.13 + 4.99)
+        Dim mixed() As Double = Enumerable.Range(0, 8).Select(Function(j) w * Fulvic(j) + (1 - w) * Humic(j)).ToArray()
+        Near(Dissociated(lines, 1111, mixed, 0), Conc(lines, 11113301), 0.0001)
+    End Sub
+
+    <Fact>
+    Public Sub MissingParameterFileEndsWithError14()
+        Dim lines() As String = Problem("humic_error14.dat")
+        Assert.Contains("""****ERROR CODE: 14""", lines)
+        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+    End Sub
+End Class
