@@ -23,12 +23,13 @@ Public Class HumicModelTests
     End Function
 
     ''' <summary>
-    ''' The dissociated sites (mol/L) of a humic surface whose site components are first + 0..7.
+    ''' The dissociated sites (mol/L) of a humic surface whose site components are first + 20 g + j,
+    ''' for the three heterogeneity groups g and the eight sites j, which share the proton constants.
     ''' </summary>
     Function Dissociated(ByVal lines() As String, ByVal first As Integer, ByVal k() As Double, ByVal surface As Integer) As Double
         Dim psi0 As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(surface).Split(","c)(1))
         Dim factor As Double = 10 ^ (psi0 / (Math.Log(10) * 8.314 * 298.16 / 96487)) / Num(Row(lines, 330)(3))
-        Return Enumerable.Range(0, 8).Sum(Function(j) 10 ^ k(j) * Free(lines, first + j) * factor)
+        Return Enumerable.Range(0, 24).Sum(Function(n) 10 ^ k(n Mod 8) * Free(lines, first + 20 * (n \ 8) + n Mod 8) * factor)
     End Function
 
     <Fact>
