@@ -623,8 +623,7 @@ Line1:  'read the data file
             Next n
             'for more than one surface site numbers are assigned to surface species
             If psh(1) > 1 Then 'more than one surface sites is assumed
-                ' Base entries for the extra sites are added only for sites 2 and 3.
-                For iud = 2 To 3
+                For iud = 2 To psh(1)
                     ii = ii + 1
                     Idx(ii) = 1111 + 20 * (iud - 1)
                     'adjust conc according to volume and FA concentration
@@ -675,7 +674,7 @@ Line1:  'read the data file
             Next n
             'for more than one surface site numbers are assigned to surface species
             If psh(2) > 1 Then 'more than one surface sites is assumed
-                For iud = 2 To 3
+                For iud = 2 To psh(2)
                     ii = ii + 1
                     Idx(ii) = 1211 + 20 * (iud - 1)
                     'adjust conc according to volume and FA concentration

@@ -24,18 +24,29 @@ Public Class HumicModelTests
 
     ''' <summary>
     ''' The dissociated sites (mol/L) of a humic surface whose site components are first + 20 g + j,
-    ''' for the three heterogeneity groups g and the eight sites j, which share the proton constants.
+    ''' for the heterogeneity groups g (three in shm_sites.txt) and the eight sites j, which share
+    ''' the proton constants.
     ''' </summary>
-    Function Dissociated(ByVal lines() As String, ByVal first As Integer, ByVal k() As Double, ByVal surface As Integer) As Double
+    Function Dissociated(ByVal lines() As String, ByVal first As Integer, ByVal k() As Double, ByVal surface As Integer, Optional ByVal groups As Integer = 3) As Double
         Dim psi0 As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(surface).Split(","c)(1))
         Dim factor As Double = 10 ^ (psi0 / (Math.Log(10) * 8.314 * 298.16 / 96487)) / Num(Row(lines, 330)(3))
-        Return Enumerable.Range(0, 24).Sum(Function(n) 10 ^ k(n Mod 8) * Free(lines, first + 20 * (n \ 8) + n Mod 8) * factor)
+        Return Enumerable.Range(0, 8 * groups).Sum(Function(n) 10 ^ k(n Mod 8) * Free(lines, first + 20 * (n \ 8) + n Mod 8) * factor)
     End Function
 
     <Fact>
     Public Sub FulvicAcid()
         Dim lines() As String = Problem("humic_fa.dat")
         Near(Dissociated(lines, 1111, Fulvic, 0), Conc(lines, 11113301), 0.0001)
+    End Sub
+
+    ''' <summary>
+    ''' shm_fa2.txt names shm_sites2.txt, whose two groups take a base site each and no third.
+    ''' </summary>
+    <Fact>
+    Public Sub TwoHeterogeneityGroups()
+        Dim lines() As String = Problem("humic_groups2.dat")
+        Assert.DoesNotContain(lines, Function(l) l.StartsWith("1151,"))
+        Near(Dissociated(lines, 1111, Fulvic, 0, 2), Conc(lines, 11113301), 0.0001)
     End Sub
 
     <Fact>
