@@ -689,7 +689,7 @@ L4:
 					welam = 1010
 					iadxx(welam)
 					DL_M998(7) = Iadx
-					If SHM_FAxist Then
+					If SHM_HAxist Then
 						welam = 1011
 						iadxx(welam)
 						DL_M999(7) = Iadx
@@ -700,7 +700,7 @@ L4:
 						welam = 1014
 						iadxx(welam)
 						DL_M998(7) = Iadx
-						If SHM_FAxist Then
+						If SHM_HAxist Then
 							DL_M999(9) = DL_M999(7) ''' 5/99
 							welam = 1015
 							iadxx(welam)

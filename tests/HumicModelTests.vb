@@ -57,6 +57,17 @@ Public Class HumicModelTests
     End Sub
 
     ''' <summary>
+    ''' Humic acid with counter-ions from clay_gt.cdb and no fulvic acid component: Na+D (7601)
+    ''' carries the charge of the humic surface's diffuse layer, sigddl x 1000 m2/g x 0.01 g/L / F.
+    ''' </summary>
+    <Fact>
+    Public Sub HumicAcidCounterIons()
+        Dim lines() As String = Problem("humic_ha_counter.dat")
+        Dim sigddl As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(1).Split(","c)(13))
+        Near(sigddl * 1000 * 0.01 / 96487, Conc(lines, 7601), 0.0001)
+    End Sub
+
+    ''' <summary>
     ''' In suspension the dissolved humic matter (surface 6) takes its constants from the
     ''' dissolved fulvic and humic acid weighted by their sites, 0.005 g/L x 7.13 and x 4.99 mmol/g.
     ''' </summary>
