@@ -18,7 +18,7 @@ Public Class DiffuseLayerTests
     <Fact>
     Public Sub CounterIonsAccumulateInTheDiffuseLayer()
         Dim lines() As String = Problem("dl_hfo.dat")
-        Dim sig0 As Double = Num(Array.Find(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "",")).Split(","c)(3))
+        Dim sig0 As Double = Electrostatics(lines)(1)
         Near(sig0 * 600 / 96487, Conc(lines, 1611), 0.0001)
     End Sub
 

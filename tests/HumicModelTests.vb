@@ -28,7 +28,7 @@ Public Class HumicModelTests
     ''' the proton constants.
     ''' </summary>
     Function Dissociated(ByVal lines() As String, ByVal first As Integer, ByVal k() As Double, ByVal surface As Integer, Optional ByVal groups As Integer = 3) As Double
-        Dim psi0 As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(surface).Split(","c)(1))
+        Dim psi0 As Double = Electrostatics(lines, surface)(0)
         Dim factor As Double = 10 ^ (psi0 / (Math.Log(10) * 8.314 * 298.16 / 96487)) / Num(Row(lines, 330)(3))
         Return Enumerable.Range(0, 8 * groups).Sum(Function(n) 10 ^ k(n Mod 8) * Free(lines, first + 20 * (n \ 8) + n Mod 8) * factor)
     End Function
@@ -63,7 +63,7 @@ Public Class HumicModelTests
     <Fact>
     Public Sub HumicAcidCounterIons()
         Dim lines() As String = Problem("humic_ha_counter.dat")
-        Dim sigddl As Double = Num(Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(1).Split(","c)(13))
+        Dim sigddl As Double = Electrostatics(lines, 1)(6)
         Near(sigddl * 1000 * 0.01 / 96487, Conc(lines, 7601), 0.0001)
     End Sub
 

@@ -41,6 +41,15 @@ Friend Module Run
     End Function
 
     ''' <summary>
+    ''' psi0, sig0, psib, sigb, psid, sigd and sigddl of a surface, by its place among the
+    ''' surfaces written (the first by default).
+    ''' </summary>
+    Function Electrostatics(ByVal lines() As String, Optional ByVal surface As Integer = 0) As Double()
+        Dim fields() As String = Array.FindAll(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "","))(surface).Split(","c)
+        Return {1, 3, 5, 7, 9, 11, 13}.Select(Function(k) Num(fields(k))).ToArray()
+    End Function
+
+    ''' <summary>
     ''' The log10 of the activity coefficient of a species of Type I or II.
     ''' </summary>
     Function LogGamma(ByVal lines() As String, ByVal id As Integer) As Double

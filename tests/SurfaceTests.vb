@@ -7,14 +7,6 @@ Public Class SurfaceTests
     Const Ee As Double = 0.117388, W As Double = 19.4616, F As Double = 96487
 
     ''' <summary>
-    ''' psi0, sig0, psib, sigb, psid, sigd and sigddl of the first surface.
-    ''' </summary>
-    Function Electrostatics(ByVal lines() As String) As Double()
-        Dim fields() As String = Array.Find(lines, Function(l) l.StartsWith("""Electrostatic variables: psi0= "",")).Split(","c)
-        Return {1, 3, 5, 7, 9, 11, 13}.Select(Function(k) Num(fields(k))).ToArray()
-    End Function
-
-    ''' <summary>
     ''' The charge of a diffuse layer at potential psi: Ee sqrt(I) sinh(W psi).
     ''' </summary>
     Function Diffuse(ByVal lines() As String, ByVal psi As Double) As Double
