@@ -59,9 +59,9 @@ Friend Class frmMain
             FileOpen(7, "powfunc.dat", OpenMode.Input)
             FileOpen(25, "sweep.out", OpenMode.Output)
             maind()
-            ' solve writes each row of the sweep table when the next problem starts, so the last
-            ' one is written here.
-            If PH_sweep Then WriteSweepRow()
+            ' Each row of the sweep table is written when the next problem or sweep point starts,
+            ' so the last one is written here.
+            WriteSweepRow()
         Finally
             PH_sweep = False
             FileClose()

@@ -111,8 +111,10 @@ Partial Module modMaindrive
                 modTorledor.Iprob = 1
                 mMprob = mMprob + 1
                 modTorledor.K1 = 0
+                modSolve.WriteSweepRow()
                 init()
                 inputt(doneFlag)
+                modSolve.PH_sweep = doneFlag = "n"
                 ' With charge balancing and components in the Nn(4) or Nn(5) groups, the first
                 ' solve runs without charge optimisation. The loop below turns it on once the
                 ' plain solution has finished.
@@ -147,6 +149,7 @@ Partial Module modMaindrive
                     doneFlag = "n"
                     Continue Do
                 End If
+                modSolve.WriteSweepRow()
             End If
             If modTorledor.Iprob = 1 Then
                 ' When mDprob is 2 or more, prep is skipped for this problem.

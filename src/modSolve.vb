@@ -36,21 +36,25 @@ Module modSolve
 	Private mWaterratio(9, 2) As Double
 
 	''' <summary>
-	''' True once a problem of the run has been solved and its row of the sweep table is still to be
-	''' written.
+	''' True once a problem or sweep point of the run has begun and its row of the sweep table is
+	''' still to be written.
 	''' </summary>
 	Public PH_sweep As Boolean
 
 	''' <summary>
-	''' Writes the sweep values and the error message of the last problem solved as a row of file 25.
+	''' Writes the pending row of file 25, the sweep values and the error message of the problem or
+	''' sweep point before, then clears them for the next.
 	''' </summary>
 	Sub WriteSweepRow()
 		Dim i As Integer
+		If Not PH_sweep Then Exit Sub
 		For i = 1 To Countess
 			Write(25, Sweepvalue(i))
+			Sweepvalue(i) = 0.0#
 		Next i
 		Write(25, Ermsg)
 		Print(25, vbCrLf)
+		Ermsg = "no"
 	End Sub
 
 	''' <summary>
@@ -169,17 +173,6 @@ L0:
 					WriteLine(6, "Parameters of the component most out of balance:")
 					WriteLine(6, "Iter.", "Name", "Total mol", "Diff fxn", "Log activity", "Residual")
 				End If
-				' PH_sweep is False until the first solve of a run, so that call writes nothing.
-				' Later calls write the previous problem's sweep values and message to file 25,
-				' then clear them.
-				If PH_sweep Then
-					WriteSweepRow()
-					For i = 1 To Countess
-						Sweepvalue(i) = 0.0#
-					Next i
-					Ermsg = "no"
-				End If
-				PH_sweep = True
 			End If
 			nromte = nromte + 1
 			Do

@@ -21,6 +21,16 @@ Public Class BalanceTests
         Assert.Contains("""Equilibrium pH= "",8.3", lines)
     End Sub
 
+    ''' <summary>
+    ''' The faulty problem, stopped before it is solved, has its own row in the sweep table.
+    ''' </summary>
+    <Fact>
+    Public Sub EachProblemHasItsOwnSweepRow()
+        Problem("charge.dat")
+        Dim rows() As String = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sweep.out"))
+        Assert.Equal({"""The input totals are more than 30 % out of charge balance.Check the totals, or allow the imbalance."",", """no"","}, rows)
+    End Sub
+
     <Fact>
     Public Sub ChargeBalanceOptionReachesElectroneutrality()
         Dim lines() As String = Problem("chargebal.dat")
