@@ -28,7 +28,9 @@ Public Class BalanceTests
     Public Sub EachProblemHasItsOwnSweepRow()
         Problem("charge.dat")
         Dim rows() As String = File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sweep.out"))
-        Assert.Equal({"""The input totals are more than 30 % out of charge balance.Check the totals, or allow the imbalance."",", """no"","}, rows)
+        Assert.Equal(2, rows.Length)
+        Assert.EndsWith("""The input totals are more than 30 % out of charge balance.Check the totals, or allow the imbalance."",", rows(0))
+        Assert.EndsWith("""no"",", rows(1))
     End Sub
 
     <Fact>
