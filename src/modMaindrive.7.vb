@@ -182,7 +182,7 @@ Line1:  'read the data file
     Public Sub Titrate(ByRef i As Integer, ByRef j As Integer, ByRef pdinitial As Integer)
         'formal element
         Dim ix1 As Double
-        Dim ifr, m, n, l, k As Integer
+        Dim ifr, m, n As Integer
 
         ' Each stored original total is restored once and then cleared. The flag drops to 1 at the
         ' first entry, so later entries in the same pass are marked "y".
@@ -257,21 +257,7 @@ Line1:  'read the data file
                             T(j) = T(j) * mVolorigsolution / o
                         End If
                     Next j
-                    'allow volume adjustment for CO3 buffer also for titr/mix
-                    If Idom = 5 Then
-                        SC_Solcon(6) = SC_Solcon(6) * mVolorigsolution / o
-                        SC_Solcon(7) = SC_Solcon(7) * mVolorigsolution / o
-                    End If
-                    'allow total conc adjustments for surface sites for Titr/mix
-                    For j = 1 To SC_Numads
-                        SC_Solcon(j) = SC_Solcon(j) * mVolorigsolution / o
-                    Next j
-                    'allow total conc for DDLM sites for titr/mix
-                    l = Nn(1) + Nn(2) + Nn(3) + 1
-                    k = Nn(1) + Nn(2) + Nn(3) + Nn(4)
-                    For j = l To k
-                        C(j) = C(j) * mVolorigsolution / o
-                    Next j
+                    Titrate_Volume(mVolorigsolution / o)
                 End If
             End If
 
@@ -348,6 +334,7 @@ Line1:  'read the data file
             For j = 1 To Nnn
                 T(j) = T(j) * ix1
             Next j
+            Titrate_Volume(ix1)
         ElseIf mMulgen = "Sweep - no increment" Then
             ' The swept component heads the sweep table as Coname(1), H+ as "pH" and e- as "pe".
             ' A list of totals sets its total; otherwise the value is its fixed -log activity, as
@@ -367,6 +354,26 @@ Line1:  'read the data file
                 Gk(i) = mSweepva(Iprob)
             End If
         End If
+    End Sub
+    ''' <summary>
+    ''' Changes the concentrations of the solids and of the diffuse-layer sites by the factor that
+    ''' a change of volume gives the totals.
+    ''' </summary>
+    Sub Titrate_Volume(ByVal factor As Double)
+        Dim j As Integer
+        'allow volume adjustment for CO3 buffer also for titr/mix
+        If Idom = 5 Then
+            SC_Solcon(6) = SC_Solcon(6) * factor
+            SC_Solcon(7) = SC_Solcon(7) * factor
+        End If
+        'allow total conc adjustments for surface sites for Titr/mix
+        For j = 1 To SC_Numads
+            SC_Solcon(j) = SC_Solcon(j) * factor
+        Next j
+        'allow total conc for DDLM sites for titr/mix
+        For j = Nn(1) + Nn(2) + Nn(3) + 1 To Nn(1) + Nn(2) + Nn(3) + Nn(4)
+            C(j) = C(j) * factor
+        Next j
     End Sub
     '--------------------------------------------------------------------------------------
     Public Sub SHM_readshmsites(ByRef cdabase As String, ByRef sitedabase As String)

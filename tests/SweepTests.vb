@@ -110,6 +110,16 @@ Public Class SweepTests
     End Sub
 
     ''' <summary>
+    ''' 1 g/L of hydrous ferric oxide evaporated by 2 has the surface charge of the suspension
+    ''' written out at 2 g/L with twice the totals.
+    ''' </summary>
+    <Fact>
+    Public Sub EvaporationConcentratesTheSolidsToo()
+        Dim lines() As String = Problem("evaporation_hfo.dat")
+        Near(Electrostatics(lines, 2)(1), Electrostatics(lines, 1)(1), 0.0001)
+    End Sub
+
+    ''' <summary>
     ''' The pH sweep 2, 2.5, 3 is repeated at pe 10, 12 and 14; Fe+3 + e- = Fe+2 (log K 13.02)
     ''' sets log a(Fe+2) - log a(Fe+3) = 13.02 - pe.
     ''' </summary>
