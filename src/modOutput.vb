@@ -621,11 +621,10 @@ Nästa_tgering:
 			If Detout = 0 Then
 				WriteLine(6, " ")
 			End If
-			' The loop stops at the first zero solution concentration, so the HA group needs a
-			' nonzero FA entry to be written.
+			' A humic substance with a zero solution concentration is skipped.
 			For isolcon = 6 To 7
 				If SC_Solcon(isolcon) = 0 Then
-					Exit For
+					Continue For
 				End If
 				If Detout = 0 Then
 					If isolcon = 7 Then

@@ -820,9 +820,9 @@ L4:
 			End If
 		Next i
 		For i = 6 To 7 '9/92
-			' Stops at the first of surfaces 6 and 7 without solids, so surface 7 is skipped
-			' whenever surface 6 has none. Idom 6 handles these surfaces further down instead.
-			If SC_Solcon(i) <= 1.0E-310 Or Idom = 6 Then Exit For
+			' A humic substance without solids is skipped. Idom 6 handles these surfaces further
+			' down instead.
+			If SC_Solcon(i) <= 1.0E-310 Or Idom = 6 Then Continue For
 			mPsi0(i) = -psifact * Gx(mM0(i))
 			mPsid(i) = -psifact * Gx(mM2(i))
 			Call SC_shapecorrection(i)

@@ -68,6 +68,17 @@ Public Class HumicModelTests
     End Sub
 
     ''' <summary>
+    ''' Humic acid without fulvic acid has its own charge-potential relation: the Stern layer of
+    ''' shm_ha.txt, 2 F/m2, holds sig0 = C (psi0 - psid).
+    ''' </summary>
+    <Fact>
+    Public Sub HumicAcidAlone()
+        Dim e() As Double = Electrostatics(Problem("humic_ha_only.dat"))
+        Assert.InRange(e(0), -1, -0.01)
+        Near(2 * (e(0) - e(4)), e(1), 0.0001)
+    End Sub
+
+    ''' <summary>
     ''' In suspension the dissolved humic matter (surface 6) takes its constants from the
     ''' dissolved fulvic and humic acid weighted by their sites, 0.005 g/L x 7.13 and x 4.99 mmol/g.
     ''' </summary>
