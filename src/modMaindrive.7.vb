@@ -99,6 +99,7 @@ Line1:
         ' Gk = coef(1) * logK + xa - log10(coef(1)). For example, coef(1) = 2, logK = -3 and xa =
         ' 1 give -5.301.
         Gk(i) = (coef(1) * xgk + xa) - Log10(CDbl(coef(1)))
+        GoTo Line1
     End Sub
     '--------------------------------------------------------------------------------------
     'BLM_readBLMdatabase

@@ -68,6 +68,16 @@ Public Class HumicModelTests
     End Sub
 
     ''' <summary>
+    ''' The gel of fulvic acid (component 1398) takes a proton by gelbase.txt with the log K gel of
+    ''' shm_fa.txt, 0, times the coefficient 1 on the gel component.
+    ''' </summary>
+    <Fact>
+    Public Sub FulvicAcidGel()
+        Dim lines() As String = Problem("humic_gel.dat")
+        Near(10 ^ 0 * Num(Row(lines, 330)(3)) * Num(Row(lines, 1398)(3)), Conc(lines, 13983300), 0.0001)
+    End Sub
+
+    ''' <summary>
     ''' Humic acid without fulvic acid has its own charge-potential relation: the Stern layer of
     ''' shm_ha.txt, 2 F/m2, holds sig0 = C (psi0 - psid).
     ''' </summary>
