@@ -537,7 +537,7 @@ Next_i:
 			End If
 			Totalt = 0
 			For isorspc = iphstart To iphend
-				If Abs(B(isorspc, icomp)) > 0.001 Then
+				If Abs(B(isorspc, icomp)) > 0.001 And (Tdissolved(icomp) <> "t" Or Aqflag2(isorspc) = 2) Then
 					If (Idx(icomp) > 1110 And Idx(icomp) < 1199) Then
 						Totalt = SHM_Sitconcfa
 						Exit For
@@ -555,7 +555,7 @@ Next_i:
 				Array.Clear(Noduplhumicout2, 0, Noduplhumicout2.Length)
 				Array.Clear(Noduplhumicout, 0, Noduplhumicout.Length)
 				For isorspc = iphstart To iphend
-					If Abs(B(isorspc, icomp)) > 0.001 Then
+					If Abs(B(isorspc, icomp)) > 0.001 And (Tdissolved(icomp) <> "t" Or Aqflag2(isorspc) = 2) Then
 						' Example: B = 2, C = 1e-4 and a total of 4e-4 give 0.5, which is written
 						' as 50 %.
 						Andel = B(isorspc, icomp) * C(isorspc) / Totalt
@@ -704,7 +704,7 @@ Nästa_tgering:
 								' In each chain the first matching branch wins, so the order of
 								' the tests decides the classification.
 								For isorspc = 1 To ntyp12
-									If Abs(B(isorspc, idi)) > 0.001 Then
+									If Abs(B(isorspc, idi)) > 0.001 And (Tdissolved(idi) <> "t" Or Aqflag2(isorspc) = 2) Then
 										' With humic-oxide complexation, each humic species is
 										' split by SHM_Fractnsb between sorbed and dissolved. For
 										' example, with a fraction of 0.3 and B*C = 1e-4, 3e-5

@@ -6,6 +6,7 @@ Public Class BlmTests
 
     ''' <summary>
     ''' c(Cu-BL) = T K(Cu) a(Cu) / (1 + sum of K a), log K 7.4 (Cu), 3.6 (Ca, Mg), 3 (Na), 5.4 (H).
+    ''' The mass and percentage distributions count the free ligand once, as the balance does.
     ''' </summary>
     <Fact>
     Public Sub CopperOnTheBioticLigandFollowsTheConstants()
@@ -14,6 +15,9 @@ Public Class BlmTests
         Dim cu As Double = 10 ^ 7.4 * a(231)
         Dim sum As Double = 1 + cu + 10 ^ 3.6 * (a(150) + a(460)) + 10 ^ 3 * a(500) + 10 ^ 5.4 * a(330)
         Near(0.000000000000003 * cu / sum, Conc(lines, 1272310), 0.001)
+        Near(0.000000000000003, Num(Mass(lines, 127)(2)), 0.000001)
+        Dim share As String = Array.Find(lines, Function(l) l.EndsWith(""" % bound in species "",1272310,""Cu-BL"""))
+        Near(100 * Conc(lines, 1272310) / 0.000000000000003, Num(share.Split(","c)(0)), 0.0001)
     End Sub
 
     <Fact>
