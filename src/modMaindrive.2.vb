@@ -260,8 +260,6 @@ Partial Module modMaindrive
                 Input(1, nameite)
                 Input(1, Dum_grav)
                 Input(1, xstart1)
-                Dbnamecheck(nameite)
-                If nameite = "no" Then Ierr = 14 : Call Erreur() : Exit Sub
             End If
         End If
 

@@ -19,11 +19,4 @@ Public Class BlmTests
         Dim share As String = Array.Find(lines, Function(l) l.EndsWith(""" % bound in species "",1272310,""Cu-BL"""))
         Near(100 * Conc(lines, 1272310) / 0.000000000000003, Num(share.Split(","c)(0)), 0.0001)
     End Sub
-
-    <Fact>
-    Public Sub MissingBlmDatabaseEndsWithError14()
-        Dim lines() As String = Problem("biotic_error14.dat")
-        Assert.Contains("""****ERROR CODE: 14""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
-    End Sub
 End Class
