@@ -44,12 +44,13 @@ Public Class BalanceTests
     ''' <summary>
     ''' With 1 mM entered for CO3-2, the alkalinity is 2 meq/L. The carbonate total is that, less
     ''' the alkalinity that carbonate species carry beyond one equivalent (CO3-2, CaCO3, NaCO3-),
-    ''' less the non-carbonate alkalinity of alk.mdb (OH-, CaOH+), plus H2CO3*, which carries none.
+    ''' less the non-carbonate alkalinity of alk.mdb (OH- and CaOH+ less H+), plus H2CO3*, which
+    ''' carries none.
     ''' </summary>
     <Fact>
     Public Sub AlkalinityCorrectsTheCarbonateTotal()
         Dim lines() As String = Problem("alk.dat")
-        Dim noncarbonate As Double = Conc(lines, 3300020) + Conc(lines, 1503300)
+        Dim noncarbonate As Double = Conc(lines, 3300020) + Conc(lines, 1503300) - Conc(lines, 330)
         Near(noncarbonate, Value(lines, "Non-carbonate alkalinity= "), 0.0001)
         Dim total As Double = Num(Array.Find(lines, Function(l) l.StartsWith("140,")).Split(","c)(2))
         Near(0.002 - Conc(lines, 140) - Conc(lines, 1501400) - Conc(lines, 5001400) - noncarbonate + Conc(lines, 3301401), total, 0.0001)
