@@ -21,7 +21,10 @@ Public Class ActivityTests
     ''' <summary>
     ''' log gamma = -A z^2 sqrt(I) / (1 + 1.5 sqrt(I)) + sum of epsilon times the concentration of
     ''' each anion, with epsilon from sit_eta.txt, else 0.2 for a 2:1 pair and 0 otherwise. The
-    ''' precipitation of gypsum makes a second pass, where the water activity is set.
+    ''' precipitation of gypsum makes a second pass, which sets the water activity from the state
+    ''' the first pass left, that of the same solution without gypsum: log K(H2O) = phi ws /
+    ''' (55.5084 ln 10), with ws the sum of the concentrations and phi = 1 - 2 ln 10 A (1 + 1.5 s -
+    ''' 1 / (1 + 1.5 s) - 2 ln(1 + 1.5 s)) / (1.5^3 ws) + ln 10 (sum of epsilon c+ c-) / (2 ws).
     ''' </summary>
     <Fact>
     Public Sub SitUsesTheInteractionFileAndSetsTheWaterActivity()
@@ -30,7 +33,13 @@ Public Class ActivityTests
         Dim dh As Double = -A * s / (1 + 1.5 * s)
         Near(dh + 0.03 * Conc(lines, 180) - 0.12 * Conc(lines, 732) - 0.01 * Conc(lines, 3307320) + 0.04 * Conc(lines, 3300020), LogGamma(lines, 500), 0.001)
         Near(4 * dh + 0.14 * Conc(lines, 180) + 0.2 * (Conc(lines, 3307320) + Conc(lines, 3300020)), LogGamma(lines, 150), 0.001)
-        Assert.InRange(Num(Row(lines, 2)(4)), 0.004, 0.007)
+        Dim open() As String = Problem("sit_open.dat")
+        Dim c As Func(Of Integer, Double) = Function(id) Conc(open, id)
+        Dim ws As Double = {330, 500, 150, 180, 732, 1503300, 1507320, 3300020, 3307320}.Sum(c)
+        s = Math.Sqrt(Value(open, "Equilibrium ionic strength(m)= "))
+        Dim eps As Double = (0.03 * c(180) - 0.12 * c(732)) * c(500) + 0.14 * c(150) * c(180)
+        Dim phi As Double = 1 - 2 * Math.Log(10) * A * (1 + 1.5 * s - 1 / (1 + 1.5 * s) - 2 * Math.Log(1 + 1.5 * s)) / (3.375 * ws) + Math.Log(10) * eps / (2 * ws)
+        Near(phi * ws / (55.5084 * Math.Log(10)), Num(Row(lines, 2)(4)), 0.0001)
         Assert.DoesNotContain(lines, Function(l) l.StartsWith("5007320,"))
     End Sub
 
