@@ -337,6 +337,10 @@ Module modGuess
                     icl2 = iadx
                     If icl1 > icl2 Then
                         Call excol(icl1, icl2)
+                        Call iadxx(212)
+                        icl1 = iadx
+                        Call iadxx(211)
+                        icl2 = iadx
                     End If
                     Bunsic = t(icl1) + t(icl2)
                     If Bunsic > 1.0E-310 And reguess(icl2) <> "n" Then
@@ -386,7 +390,7 @@ Module modGuess
                     Bksm = 1 + Actsi * Math.Sqrt(Actalphsio3) * Acth1 ^ 2 * Acte1 ^ 2 + Actalsio3 * Acth1 ^ 2 _
                                 + Actalo4 * Acth1 + Actalso4 / Acth1
                     Cksm = -1 * (2 * t(icl1) + t(icl2))
-                    If Cksm > 1.0E-310 And reguess(icl2) <> "n" Then
+                    If -Cksm > 1.0E-310 And reguess(icl2) <> "n" Then
                         x(icl2) = (-Bksm + Math.Sqrt(Bksm ^ 2 - 4 * Aker * Cksm)) / (2 * Aker)
                         ' A root at or below 1e-310 means -Bksm + Sqrt(...) has lost its digits,
                         ' because 4 * Aker * Cksm is tiny next to Bksm ^ 2. The linear estimate
@@ -438,7 +442,7 @@ Module modGuess
                     Bksm = 1 + Actal * Acte1 + Actalo3 / Acth1 + Actalso4 * Acth1 ^ 2 _
                                 + Actalf / Acth1 ^ 3 + Actalf2 / Acth1 ^ 4
                     Cksm = -1 * (t(icl1) + t(icl2))
-                    If Cksm > 1.0E-310 And reguess(icl2) <> "n" Then
+                    If -Cksm > 1.0E-310 And reguess(icl2) <> "n" Then
                         x(icl2) = (-Bksm + Math.Sqrt(Bksm ^ 2 - 4 * Aker * Cksm)) / (2 * Aker)
                         If x(icl2) <= 1.0E-310 Then x(icl2) = -Cksm / Bksm
                         gx(icl2) = Log10(x(icl2))
@@ -567,7 +571,7 @@ Module modGuess
                     End If
                     Bunalph2po4 = t(icl1) + t(icl2)
                     If Bunalph2po4 > 1.0E-310 And reguess(icl2) <> "n" Then
-                        x(icl2) = Bunalph2po4 / (1 + Actenp * Acth1 ^ 3 * Acte1 ^ 2 + Actalsio42 * Actenp * Acth1 ^ 4 * Acth1 ^ 2 _
+                        x(icl2) = Bunalph2po4 / (1 + Actenp * Acth1 ^ 3 * Acte1 ^ 2 + Actalsio42 * Actenp * Acth1 ^ 4 * Acte1 ^ 2 _
                                         + Actalo4 * Actenp * Acth1 ^ 2 * Acte1 ^ 2 + Actalso4 * Actenp * Acth1 ^ 2 * Acte1 ^ 2 _
                                         + Actalf2 * Actenp * Acth1 ^ 4 * Acte1 ^ 2 + Actalppo4 * Actenp * Acth1 ^ 3 * Acte1 ^ 2 _
                                         + Actalph2sio43 * Acth1 ^ 2 + Actalph2po4)
@@ -724,7 +728,7 @@ Module modGuess
                 If Bunalsi > 1.0E-310 And reguess(icl2) <> "n" Then
                     x(icl2) = Bunalsi / (1 + Actenp * Acth1 ^ 6 * Acte1 ^ 6 + 1 / (Actalph3po42 * Acth1 ^ 3 * Acte1 ^ 2) _
                                 + Actalo3 * Acth1 ^ 7 * Acte1 ^ 6 + Actalso4 * Acth1 ^ 5 * Acte1 ^ 6 _
-                                + Actalo42 * Acth1 + (Actalppo4h / Acth1) * (Actalphpo42 / (Actalph3po42 * Acth1 ^ 2 * Acte1 ^ 2)))
+                                + Actalo42 * Acth1 + (Actalppo4h / Acth1) + (Actalphpo42 / (Actalph3po42 * Acth1 ^ 2 * Acte1 ^ 2)))
                     gx(icl2) = Log10(x(icl2))
                     reguess(icl2) = "r"
                 End If
@@ -802,8 +806,8 @@ Module modGuess
                 Bunsi = t(i44)
                 If Bunsi > 1.0E-310 Then
                     x(i44) = Bunsi / (1 + Acth1 * actH + Actsi * actH ^ 2 + Actal * actH ^ 3)
-                    '                   this is an attempt to correct an overestimate of Si(OH)3O- at pH <7
-                    If sc_solcon(1) > 0 And actH > -6 Then x(i44) = x(i44) * 0.001
+                    '                   this is an attempt to correct an overestimate of Si(OH)3O- at pH <6
+                    If sc_solcon(1) > 0 And Log10(actH) > -6 Then x(i44) = x(i44) * 0.001
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
                 End If
@@ -857,7 +861,7 @@ Module modGuess
                         Else
                             x(i44) = x(i44) * 0.001
                         End If
-                        If actH < -6 Then x(i44) = x(i44) * 0.1
+                        If Log10(actH) < -6 Then x(i44) = x(i44) * 0.1
                     End If
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
@@ -919,7 +923,7 @@ Module modGuess
                         Else
                             x(i44) = x(i44) * 0.001
                         End If
-                        If actH < -6 Then x(i44) = x(i44) * 0.1
+                        If Log10(actH) < -6 Then x(i44) = x(i44) * 0.1
                     End If
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
@@ -1009,7 +1013,7 @@ Module modGuess
                         Else
                             x(i44) = x(i44) * 0.001
                         End If
-                        If actH < -7 Then x(i44) = x(i44) * 0.01
+                        If Log10(actH) < -7 Then x(i44) = x(i44) * 0.01
                     End If
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
@@ -1044,9 +1048,10 @@ Module modGuess
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
                 End If
-            ElseIf idx(i44) = 360 And iady <> 0 And actE <> 0# Then
+            ElseIf idx(i44) = 360 And actE <> 0# Then
                 '           Setting initial guess for Si(OH)4
                 Call iadyy(3600000)
+                If iady = 0 Then GoTo 600
                 Actsi = 10 ^ (gk(iady))
                 ' Solves Aq * y ^ 2 + 2 * y - 2 * t = 0 for y, the square root of the guess, and
                 ' squares it afterwards. With Aq negligible the root is about t, so x ends near t
@@ -1109,10 +1114,10 @@ Module modGuess
                         Else
                             x(i44) = x(i44) * 0.001
                         End If
-                        If actH < -7 Then x(i44) = x(i44) * 0.01
-                        gx(i44) = Log10(x(i44))
-                        reguess(i44) = "r"
+                        If Log10(actH) < -7 Then x(i44) = x(i44) * 0.01
                     End If
+                    gx(i44) = Log10(x(i44))
+                    reguess(i44) = "r"
                 End If
             ElseIf idx(i44) = 950 Then
                 '           Setting initial guess for Y+2
@@ -1179,7 +1184,7 @@ Module modGuess
                         Else
                             x(i44) = x(i44) * 0.01
                         End If
-                        If actH < -7 Then x(i44) = x(i44) * 0.1
+                        If Log10(actH) < -7 Then x(i44) = x(i44) * 0.1
                     End If
                     gx(i44) = Log10(x(i44))
                     reguess(i44) = "r"
@@ -2102,7 +2107,7 @@ act_coef_P3:
                 For Jj = 1 To SHM_Hetsitei
 
                     ' A zero id ends this configuration early.
-                    If SHM_Idyh(NH2, Ixz, Jj) = 0 Then GoTo 1000
+                    If SHM_Idyh(NH2, Ixz, Jj) = 0 Then Exit For
 
                     For N1 = 1 To ichg
 
@@ -2415,6 +2420,7 @@ act_coef_P3:
         Call FileClose(34)
         GoTo 120
 nofileerr:
+        Call FileClose(34)
 120:    On Error GoTo 0
     End Sub
 

@@ -26,4 +26,16 @@ Public Class StartTests
         Near(0.000018618, Conc(lines, 1501400), 0.0003)
         Near(0.0069412, Value(lines, "Equilibrium ionic strength(m)= "), 0.0003)
     End Sub
+
+    ''' <summary>
+    ''' The starting guess of Cu+2 at pH 6 is its total over 1 + K(CuOH+)/aH + K(Cu(OH)2)/aH^2,
+    ''' and it is listed among the improved guesses.
+    ''' </summary>
+    <Fact>
+    Public Sub CopperGetsAnImprovedStartingGuess()
+        Dim lines() As String = Problem("isotherm_lf.dat")
+        Dim guessed As String = Array.Find(lines, Function(l) l.StartsWith("""Log activity:"",""Cu+2"","))
+        Assert.NotNull(guessed)
+        Near(Math.Log10(0.00001 / (1 + 10 ^ -8 / 10 ^ -6 + 10 ^ -13.68 / 10 ^ -12)), Num(guessed.Split(","c)(2)), 0.00001)
+    End Sub
 End Class
