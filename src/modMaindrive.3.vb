@@ -22,6 +22,12 @@ Partial Module modMaindrive
         ' the number of message lines in columns 11-12, followed by exactly that many message
         ' lines. Non-matching records are skipped by reading past their message lines.
         Do While 1
+            ' If no header matches Ierr, the sub returns here without writing a report or changing
+            ' the status label.
+            If EOF(13) Then
+                FileClose(13)
+                Exit Sub
+            End If
             AA = LineInput(13)
             Ermsg = Nothing
             If VB.Left(AA, 6) = "MV3.10" Then
@@ -31,12 +37,6 @@ Partial Module modMaindrive
                 Ieccol = Int(IC)
             End If
 
-            ' If no header matches Ierr, the sub returns here without writing a report or changing
-            ' the status label.
-            If EOF(13) Then
-                FileClose(13)
-                Exit Sub
-            End If
             If Ierrow <> Ierr Then
                 For I = 1 To Ieccol
                     AA = LineInput(13)

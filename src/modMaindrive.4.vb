@@ -340,8 +340,8 @@ Partial Module modMaindrive
                     Dh(in1) = xdum(j)
                     If Math.Abs(Dh(in1)) <= 1.0E-310 Then Dh(in1) = dhin
 
-                    ' Only a positive reaction enthalpy from the input replaces C.
-                    If razdum(j) > 1.0E-310 Then
+                    ' A nonzero value from the input replaces C, as for a species already present.
+                    If Math.Abs(razdum(j)) > 1.0E-310 Then
                         C(in1) = razdum(j)
                     End If
                     Namn(in1) = namedum
@@ -686,6 +686,7 @@ Partial Module modMaindrive
             If Idom = 5 And SHM_Mode = "Suspension" And (kxdum(1) = 1102 Or kxdum(1) = 1202 Or kxdum(1) = 1101 Or kxdum(1) = 1201) Then
                 'the "CK" and "HA" are in solution
                 If icat = 6 Then
+                    If jcoldum > UBound(jxdum) Then ReDim Preserve jxdum(jcoldum) : ReDim Preserve xcons(jcoldum) : ReDim Preserve rlk2dum(jcoldum)
                     xcons(jcoldum) = logkt
                     jxdum(jcoldum) = namedum
                     rlk2dum(jcoldum) = mLk2
@@ -698,7 +699,7 @@ Partial Module modMaindrive
                             mLk2 = mfFAinSolidHS * rlk2dum(iii) + mfHAinSolidHS * mLk2
                         End If
                         iii += 1
-                    Loop Until iii > 50
+                    Loop Until iii > UBound(jxdum)
                 End If 'icat
             End If
             'Same location
@@ -789,10 +790,11 @@ Partial Module modMaindrive
                 ReDim Preserve Namn(jscolall)
                 Namn(jscolall) = namedum
                 ' Under NICA_Susp, slot 6 and 7 rows get ids raised by 20000 and the suffix "(s)".
-                ' The first component moves 2 ids up before its coefficient is written below.
+                ' The first component moves 2 ids up, once per record, before its coefficient is
+                ' written below.
                 If NICA_Susp Then
                     If icat = 6 Or icat = 7 Then
-                        kxdum(1) = kxdum(1) + 2
+                        If kk = 1 Then kxdum(1) = kxdum(1) + 2
 
                         Idy(jscolall) = Idy(jscolall) + 20000
                         Namn(jscolall) = Namn(jscolall) & "(s)"

@@ -208,7 +208,7 @@ Partial Module modMaindrive
                     ' for dissociated species:
                 ElseIf Idom = 5 And SHM_Mode = "Suspension" And ((Idy(i) >= 12000000 And Idy(i) <= 12999999) Or (Idy(i) >= 1210 And Idy(i) <= 1299) Or Idy(i) = 1201) Then
                     Aqflag2(i) = 1
-                ElseIf Right(Namn(i), 1) = "D" And (Idom <> 6 Or (Idy(i) <= 13410000 And Idy(i) >= 13429999)) Then
+                ElseIf Right(Namn(i), 1) = "D" And (Idom <> 6 Or (Idy(i) >= 13410000 And Idy(i) <= 13429999)) Then
                     Aqflag2(i) = 1
                 ElseIf Right(Namn(i), 4) = "D(s)" Then
                     Aqflag2(i) = 1

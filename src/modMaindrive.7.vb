@@ -442,6 +442,7 @@ Line1:  'read the data file
                 Input(3, dum1)
                 Input(3, dum1)
                 If EOF(3) Then
+                    mComno(ii) = idg
                     Exit For
                 Else
                     ' If no name matches, mComno keeps the id of the last record read.

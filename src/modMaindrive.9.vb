@@ -331,7 +331,7 @@ Partial Module modMaindrive
 				FileOpen(20, "vmint2.out", OpenMode.Output)
 				WriteLine(20, "This is a multi-problem / sweep file. Below is information on selected sweep results")
 				WriteLine(20, "This file contains " & CStr(sweno) & " problems")
-				WriteLine(20, mMulgen, sdol, sdol, modTorledor.Coname(1))
+				WriteLine(20, mMulgen, sdol, modTorledor.Countess, modTorledor.Coname(1))
 				For j = 2 To modTorledor.Countess
 					WriteLine(20, modTorledor.Coname(j), modTorledor.Cotype(j))
 				Next j
@@ -644,9 +644,10 @@ Partial Module modMaindrive
                 GoTo 20
             End If
 L1:
-            ' Under Idom 6, surfaces 6 and 7 are read a second time as 8 and 9 when SC_Solcon2 is
-            ' positive. instd stops a further pass when control reaches L1 again.
-            If (j >= 6) And (modTorledor.Idom = 6) And (modTorledor.SC_Solcon2(j) > 0.0#) And (instd = False) Then
+            ' Under Idom 6, surfaces 6 and 7 with a counterion database are read a second time as 8
+            ' and 9 when SC_Solcon2 is positive. instd stops a further pass when control reaches L1
+            ' again.
+            If (j >= 6) And (modTorledor.Idom = 6) And (modTorledor.SC_Solcon2(j) > 0.0#) And (instd = False) And modTorledor.DL_Counterionvalue(j) = 1 Then
                 anfang = j + 2
                 FileOpen(22, mCounterdabase(j), OpenMode.Input)
                 instd = True

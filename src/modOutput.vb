@@ -733,7 +733,7 @@ Nästa_tgering:
 										ElseIf (Idom = 5 And SHM_Mode = "Suspension") And (((Idy(isorspc) >= 12000000) And (Idy(isorspc) <= 12999999)) Or ((Idy(isorspc) >= 1210) And (Idy(isorspc) <= 1299)) Or (Idy(isorspc) = 1201)) Then
 											Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc)
 											somx(idi) = somx(idi) + B(isorspc, idi) * C(isorspc)
-										ElseIf (Right(Namn(isorspc), 1) = "D") And ((Idom <> 6) Or (Idy(isorspc) <= 13410000 And Idy(isorspc) >= 13429999)) Then
+										ElseIf (Right(Namn(isorspc), 1) = "D") And ((Idom <> 6) Or (Idy(isorspc) >= 13410000 And Idy(isorspc) <= 13429999)) Then
 											Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc)
 										ElseIf (Right(Namn(isorspc), 4) = "D(s)") Then
 											Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc)

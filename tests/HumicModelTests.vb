@@ -91,6 +91,8 @@ Public Class HumicModelTests
     ''' <summary>
     ''' In suspension the dissolved humic matter (surface 6) takes its constants from the
     ''' dissolved fulvic and humic acid weighted by their sites, 0.005 g/L x 7.13 and x 4.99 mmol/g.
+    ''' A fulvic acid database of 51 records, 48 of them for a component not in the problem, gives
+    ''' the same result.
     ''' </summary>
     <Fact>
     Public Sub Suspension()
@@ -98,6 +100,7 @@ Public Class HumicModelTests
         Dim w As Double = 7.13 / (7.13 + 4.99)
         Dim mixed() As Double = Enumerable.Range(0, 8).Select(Function(j) w * Fulvic(j) + (1 - w) * Humic(j)).ToArray()
         Near(Dissociated(lines, 1111, mixed, 0), Conc(lines, 11113301), 0.0001)
+        Assert.Equal(Conc(lines, 11113301), Conc(Problem("humic_susp51.dat"), 11113301))
     End Sub
 
     <Fact>
