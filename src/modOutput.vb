@@ -42,6 +42,7 @@ Module modOutput
 				Sitenr = Mid(Trim((Idy(l))), 2, 1)
 				Quasikation = Namn(l) & " (" & Sitenr & ")"
 			ElseIf SHM_Mode = "Suspension" And Idy(l) >= 1100 And Idy(l) <= 1299 Then 
+				Quasikation = Namn(l)
 				If Namn(l) = "/HFA" Then
 					Quasikation = "/HFA(aq)"
 				End If
@@ -188,8 +189,11 @@ Module modOutput
 Nästa: 
 		Next ispc
 		' The merged humic tables are already filled at this point, so outpc can use them even
-		' when species printing is off.
+		' when species printing is off. The printing loop would count each name up to Nonzero.
 		If DontPrintSpecies Then
+			For l = 1 To mNohumic
+				mNoduplhumic(l) = Nonzero(l)
+			Next l
 			Exit Sub
 		End If
 		For ispc = 1 To lspc
@@ -247,7 +251,8 @@ Nästa:
 			If (Idy(ispc) >= 1110 And Idy(ispc) < 1199) Or (Idy(ispc) >= 1210 And Idy(ispc) <= 1299) Or (Idy(ispc) >= 11100000 And Idy(ispc) <= 12999999) Or (Idy(ispc) >= 13980000 And Idy(ispc) <= 13989999) Or (Idy(ispc) >= 8121021 And Idy(ispc) <= 8121039) Or (Idy(ispc) >= 8111021 And Idy(ispc) <= 8111039) Or (Idy(ispc) >= 8121121 And Idy(ispc) <= 8121139) Or (Idy(ispc) >= 8111121 And Idy(ispc) <= 8111139) Or (Idy(ispc) >= 8221021 And Idy(ispc) <= 8221039) Or (Idy(ispc) >= 8221121 And Idy(ispc) <= 8221139) Then
 				' Every occurrence of a merged name raises its count, but only the last one, where
 				' the count equals Nonzero, jumps to print the merged line. All other occurrences,
-				' and names with no match, skip printing through Next_i.
+				' and names with no match, skip printing through Count_i, where every row still
+				' counts towards the end of its block.
 				For l = 1 To mNohumic
 					If Namn(ispc) = mNamnhumic(l) Then
 						mNoduplhumic(l) = mNoduplhumic(l) + 1
@@ -257,7 +262,7 @@ Nästa:
 						End If
 					End If
 				Next l
-				GoTo Next_i
+				GoTo Count_i
 			End If
 			' Negative amounts of finite solids are written as 0.
 			If lsptyp = 4 And C(ispc) < 0 Then
@@ -310,6 +315,7 @@ Nästa:
 					Next k
 				End If
 			End If
+Count_i: 
 			If lsptyp = 2 Then
 				lastspc = lastspc + 1
 				' When the last type II species has been written, type III species with Aqflag > 0
@@ -427,6 +433,7 @@ Nästa2:
 					Oforandratxt(l) = "n"
 				End If
 			Next l
+			GoTo Count_i
 Next_i: 
 		Next ispc
 		If Detout = 0 Then

@@ -521,9 +521,9 @@ Precn:
         nl = nz
         If nl = 0 Then
             For j2q = 1 To nl2
-                iss = iasq(j2q) / 10.0R
+                iss = iasq(j2q) \ 10
                 For i = 1 To Nxf
-                    iss2 = Idepend(i, 2) / 10.0R
+                    iss2 = Idepend(i, 2) \ 10
                     If iss2 = iss And Idepend(i, 3) = 4 Then
                         Call iadyy(Idepend(i, 1))
                         Imin = Iady

@@ -1006,8 +1006,8 @@ L4:
 	''' species and of the minerals listed in alk.mdb.
 	''' </summary>
 	Sub alkcor()
-		Static ddeb1(10) As Double
-		Static nm1(10) As Integer
+		Static ddeb1(100) As Double
+		Static nm1(100) As Integer
 		Static dssman As Double
 		Static noncr As Integer
 		Dim ss As String
@@ -1048,7 +1048,7 @@ L4:
 				If ntoo = 0 Then Exit For
 				iadyy(ntoo)
 				ipos = Iady
-				' Only ids present in the run are kept; ddeb1 and nm1 have room for ten.
+				' Only ids present in the run are kept; ddeb1 and nm1 have room for all 100.
 				If ipos > 0 Then
 					kontal = kontal + 1
 					nm1(kontal) = ipos
@@ -1699,8 +1699,8 @@ L4:
 	''' Idom 6, faact also receives log10 of the free site capacity.
 	''' </summary>
 	Sub Iso_CorrectlogK(ByRef i As Integer, ByRef nc As Integer, ByRef v As Double, ByRef faact() As Double)
-		Dim mxi(8) As Double
-		Dim itx As Short
+		Static mxi(8) As Double
+		Static itx As Short
 		Dim r2, komi As Integer
 		Dim ids, idx As Short
 		Dim x2, xact, dam As Double

@@ -43,17 +43,20 @@ Public Class BalanceTests
 
     ''' <summary>
     ''' With 1 mM entered for CO3-2, the alkalinity is 2 meq/L. The carbonate total is that, less
-    ''' the alkalinity that carbonate species carry beyond one equivalent (CO3-2, CaCO3, NaCO3-),
-    ''' less the non-carbonate alkalinity of alk.mdb (OH- and CaOH+ less H+), plus H2CO3*, which
-    ''' carries none.
+    ''' the alkalinity that carbonate species carry beyond one equivalent (CO3-2, CaCO3, MgCO3, CuCO3,
+    ''' NaCO3-), less the non-carbonate alkalinity of all eleven species of alk.mdb (hydroxo
+    ''' complexes, less H+), plus H2CO3*, which carries none.
     ''' </summary>
     <Fact>
     Public Sub AlkalinityCorrectsTheCarbonateTotal()
         Dim lines() As String = Problem("alk.dat")
-        Dim noncarbonate As Double = Conc(lines, 3300020) + Conc(lines, 1503300) - Conc(lines, 330)
+        Dim noncarbonate As Double = Conc(lines, 3300020) + Conc(lines, 1503300) - Conc(lines, 330) + Conc(lines, 4603300) _
+            + Conc(lines, 2313300) + 2 * Conc(lines, 2313301) + Conc(lines, 2803300) + Conc(lines, 2813300) _
+            + 2 * Conc(lines, 2813301) + 3 * Conc(lines, 2813302) + 4 * Conc(lines, 2813303)
         Near(noncarbonate, Value(lines, "Non-carbonate alkalinity= "), 0.0001)
         Dim total As Double = Num(Array.Find(lines, Function(l) l.StartsWith("140,")).Split(","c)(2))
-        Near(0.002 - Conc(lines, 140) - Conc(lines, 1501400) - Conc(lines, 5001400) - noncarbonate + Conc(lines, 3301401), total, 0.0001)
+        Near(0.002 - Conc(lines, 140) - Conc(lines, 1501400) - Conc(lines, 4601400) - Conc(lines, 2311400) - Conc(lines, 5001400) _
+            - noncarbonate + Conc(lines, 3301401), total, 0.0001)
     End Sub
 
     ''' <summary>

@@ -33,10 +33,16 @@ Public Class HumicModelTests
         Return Enumerable.Range(0, 8 * groups).Sum(Function(n) 10 ^ k(n Mod 8) * Free(lines, first + 20 * (n \ 8) + n Mod 8) * factor)
     End Function
 
+    ''' <summary>
+    ''' CuCl+, fixed at log activity -11, is also written at the end of Type II, after the merged
+    ''' humic species.
+    ''' </summary>
     <Fact>
     Public Sub FulvicAcid()
         Dim lines() As String = Problem("humic_fa.dat")
         Near(Dissociated(lines, 1111, Fulvic, 0), Conc(lines, 11113301), 0.0001)
+        Dim typeIII As Integer = Array.IndexOf(lines, """Type III - Species with fixed activity""")
+        Assert.Equal("2311800,""CuCl+""", String.Join(",", lines(typeIII - 2).Split(","c).Take(2)))
     End Sub
 
     ''' <summary>
@@ -101,6 +107,16 @@ Public Class HumicModelTests
         Dim mixed() As Double = Enumerable.Range(0, 8).Select(Function(j) w * Fulvic(j) + (1 - w) * Humic(j)).ToArray()
         Near(Dissociated(lines, 1111, mixed, 0), Conc(lines, 11113301), 0.0001)
         Assert.Equal(Conc(lines, 11113301), Conc(Problem("humic_susp51.dat"), 11113301))
+    End Sub
+
+    ''' <summary>
+    ''' With Iprint 2 the listing written before calcite precipitates gives the humic shares of Cu
+    ''' and of the fulvic acid in /FA-Cu+, as the final listing does.
+    ''' </summary>
+    <Fact>
+    Public Sub ListingBeforePrecipitationHasHumicShares()
+        Dim lines() As String = Problem("humic_calcite.dat")
+        Assert.Equal(4, lines.Count(Function(l) l.Contains(""" % bound in species """) AndAlso l.EndsWith("""/FA-Cu+""")))
     End Sub
 
     <Fact>
