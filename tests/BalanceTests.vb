@@ -84,8 +84,7 @@ Public Class BalanceTests
     <Fact>
     Public Sub MissingDatabaseEndsWithError14()
         Dim lines() As String = Problem("error14.dat")
-        Assert.Contains("""****ERROR CODE: 14""", lines)
+        Aborted(lines, 14)
         Assert.Contains("""A database or parameter file named in the input file was not found.""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
     End Sub
 End Class

@@ -46,7 +46,6 @@ Public Class GaussianDomTests
     <Fact>
     Public Sub MissingDomLibraryEndsWithError14()
         Dim lines() As String = Problem("dom_error14.dat")
-        Assert.Contains("""****ERROR CODE: 14""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+        Aborted(lines, 14)
     End Sub
 End Class

@@ -122,7 +122,6 @@ Public Class HumicModelTests
     <Fact>
     Public Sub MissingParameterFileEndsWithError14()
         Dim lines() As String = Problem("humic_error14.dat")
-        Assert.Contains("""****ERROR CODE: 14""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+        Aborted(lines, 14)
     End Sub
 End Class

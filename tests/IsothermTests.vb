@@ -51,7 +51,6 @@ Public Class IsothermTests
     <Fact>
     Public Sub MissingIsothermDatabaseEndsWithError14()
         Dim lines() As String = Problem("isotherm_error14.dat")
-        Assert.Contains("""****ERROR CODE: 14""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+        Aborted(lines, 14)
     End Sub
 End Class

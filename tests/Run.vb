@@ -63,6 +63,14 @@ Friend Module Run
         Return Num(Array.Find(lines, Function(l) l.StartsWith("""" & label & """,")).Split(","c)(1))
     End Function
 
+    ''' <summary>
+    ''' Asserts that the run stopped with that error code, in the output and on the window.
+    ''' </summary>
+    Sub Aborted(ByVal lines() As String, ByVal code As Integer)
+        Assert.Contains("""****ERROR CODE: " & code & """", lines)
+        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+    End Sub
+
     Function Num(ByVal field As String) As Double
         Return Double.Parse(field, Globalization.CultureInfo.InvariantCulture)
     End Function

@@ -120,8 +120,7 @@ Public Class SolidsTests
     <Fact>
     Public Sub MissingSpeciesEndsWithError3()
         Dim lines() As String = Problem("error3.dat")
-        Assert.Contains("""****ERROR CODE: 3""", lines)
+        Aborted(lines, 3)
         Assert.Contains("""A species named in the input file is not in the species database of the problem.""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
     End Sub
 End Class

@@ -120,7 +120,6 @@ Public Class SurfaceTests
     <Fact>
     Public Sub SurfaceWithoutSolidEndsWithError4()
         Dim lines() As String = Problem("error4.dat")
-        Assert.Contains("""****ERROR CODE: 4""", lines)
-        Assert.StartsWith("Computations aborted", frmMain.DefInstance.lblWork.Text)
+        Aborted(lines, 4)
     End Sub
 End Class
