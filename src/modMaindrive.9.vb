@@ -25,49 +25,49 @@ Partial Module modMaindrive
 
         ' Surface 1's Iads and Iabq are not read here; each further surface supplies an Iads then
         ' an Iabq value.
-        For i = 2 To modTorledor.SC_Numads
-            Input(1, modTorledor.SC_Iads(i))
-            Input(1, modTorledor.SC_Iabq(i))
+        For i = 2 To SC_Numads
+            Input(1, SC_Iads(i))
+            Input(1, SC_Iabq(i))
         Next i
-        For i = 1 To modTorledor.SC_Numads
-            If modTorledor.SC_Iads(i) > 0 Then
+        For i = 1 To SC_Numads
+            If SC_Iads(i) > 0 Then
                 ' Variant codes collapse onto base models before the name lookup: 71 and 72 become
                 ' 7, and 73 to 75 become 9.
-                If modTorledor.SC_Iabq(i) = 71 Or modTorledor.SC_Iabq(i) = 72 Then
-                    modTorledor.SC_Iabq(i) = 7
+                If SC_Iabq(i) = 71 Or SC_Iabq(i) = 72 Then
+                    SC_Iabq(i) = 7
                 End If
-                If modTorledor.SC_Iabq(i) = 73 Or modTorledor.SC_Iabq(i) = 74 Or modTorledor.SC_Iabq(i) = 75 Then
-                    modTorledor.SC_Iabq(i) = 9
+                If SC_Iabq(i) = 73 Or SC_Iabq(i) = 74 Or SC_Iabq(i) = 75 Then
+                    SC_Iabq(i) = 9
                 End If
                 ' Codes 50 and 60 also rewrite Iads to 5 and 6, which the capacitance checks below
                 ' rely on.
-                If modTorledor.SC_Iabq(i) = 50 Then
+                If SC_Iabq(i) = 50 Then
                     ModelNam(i) = "Two-pK Basic Stern"
-                    modTorledor.SC_Iads(i) = 5
-                ElseIf modTorledor.SC_Iabq(i) = 6 Then 'Add 4/29/98
+                    SC_Iads(i) = 5
+                ElseIf SC_Iabq(i) = 6 Then 'Add 4/29/98
                     ModelNam(i) = "Triple layer"
-                ElseIf modTorledor.SC_Iabq(i) = 5 Then
+                ElseIf SC_Iabq(i) = 5 Then
                     ModelNam(i) = "Constant capacitance"
-                ElseIf modTorledor.SC_Iabq(i) = 60 Then
+                ElseIf SC_Iabq(i) = 60 Then
                     ModelNam(i) = "Two-pK Three-Plane"
-                    modTorledor.SC_Iads(i) = 6
-                ElseIf modTorledor.SC_Iabq(i) = 7 Then
+                    SC_Iads(i) = 6
+                ElseIf SC_Iabq(i) = 7 Then
                     ModelNam(i) = "Diffuse layer"
-                ElseIf modTorledor.SC_Iabq(i) = 8 Then 'Add 4/29/98
+                ElseIf SC_Iabq(i) = 8 Then 'Add 4/29/98
                     ModelNam(i) = "One-pK Basic Stern"
-                ElseIf modTorledor.SC_Iabq(i) = 9 Then 'Add 4/29/98
+                ElseIf SC_Iabq(i) = 9 Then 'Add 4/29/98
                     ModelNam(i) = "One-pK Three-Plane"
-                ElseIf modTorledor.SC_Iabq(i) = 99 Then 'Add 4/23/07
+                ElseIf SC_Iabq(i) = 99 Then 'Add 4/23/07
                     ModelNam(i) = "Fixed charge only"
                 End If
             End If
         Next i
-        If modTorledor.Detout = 0 Then
+        If Detout = 0 Then
             WriteLine(6, "SURFACE COMPLEXATION / ION EXCHANGE INCLUDED IN THIS PROBLEM")
-            WriteLine(6, "Number of adsorbing surfaces: ", modTorledor.SC_Numads)
+            WriteLine(6, "Number of adsorbing surfaces: ", SC_Numads)
         End If
-        For i = 1 To modTorledor.SC_Numads
-            If modTorledor.Detout = 0 Then
+        For i = 1 To SC_Numads
+            If Detout = 0 Then
                 WriteLine(6, "Adsorption model, surface no.: " & VB.Trim(Str(i)), ModelNam(i))
             End If
             ' All three record layouts start with the same nine fields. vmt2 adds the database
@@ -79,70 +79,70 @@ Partial Module modMaindrive
                 Input(1, cap1)
                 Input(1, cap2)
                 Input(1, iplane)
-                Input(1, modTorledor.SC_Shape(i))
-                Input(1, modTorledor.SC_Radius(i))
-                Input(1, modTorledor.SC_Ref1charge(i))
-                Input(1, modTorledor.SC_Ref2charge(i))
+                Input(1, SC_Shape(i))
+                Input(1, SC_Radius(i))
+                Input(1, SC_Ref1charge(i))
+                Input(1, SC_Ref2charge(i))
             ElseIf vmt2 And Not vmt21 Then 'For VMT2_1, adsorption in juncs
                 Input(1, siadsite)
                 Input(1, sissa)
                 Input(1, cap1)
                 Input(1, cap2)
                 Input(1, iplane)
-                Input(1, modTorledor.SC_Shape(i))
-                Input(1, modTorledor.SC_Radius(i))
-                Input(1, modTorledor.SC_Ref1charge(i))
-                Input(1, modTorledor.SC_Ref2charge(i))
+                Input(1, SC_Shape(i))
+                Input(1, SC_Radius(i))
+                Input(1, SC_Ref1charge(i))
+                Input(1, SC_Ref2charge(i))
                 Input(1, mAdabase(i))
-                Input(1, modTorledor.DL_IntWaterRatio(i))
+                Input(1, DL_IntWaterRatio(i))
             ElseIf vmt21 Then
                 Input(1, siadsite)
                 Input(1, sissa)
                 Input(1, cap1)
                 Input(1, cap2)
                 Input(1, iplane)
-                Input(1, modTorledor.SC_Shape(i))
-                Input(1, modTorledor.SC_Radius(i))
-                Input(1, modTorledor.SC_Ref1charge(i))
-                Input(1, modTorledor.SC_Ref2charge(i))
+                Input(1, SC_Shape(i))
+                Input(1, SC_Radius(i))
+                Input(1, SC_Ref1charge(i))
+                Input(1, SC_Ref2charge(i))
                 Input(1, mAdabase(i))
-                Input(1, modTorledor.DL_IntWaterRatio(i))
-                Input(1, modTorledor.DL_Counterionvalue(i))
+                Input(1, DL_IntWaterRatio(i))
+                Input(1, DL_Counterionvalue(i))
                 Input(1, mCounterdabase(i))
             End If
-            If modTorledor.SC_Shape(i) = "Cylinder" Then
+            If SC_Shape(i) = "Cylinder" Then
                 SC_Besselk0()
                 SC_Besselk1()
             End If
-            modTorledor.SC_Solcon(i) = siadsite
+            SC_Solcon(i) = siadsite
             ' With solid option 1 the site concentration is divided by the liquid/solid ratio, so
             ' 0.02 with a ratio of 10 becomes 0.002.
-            If mIsolidoption = 1 Then modTorledor.SC_Solcon(i) = modTorledor.SC_Solcon(i) / mLsratio
-            modTorledor.SC_Ssa(i) = sissa
-            modTorledor.SC_Cap1(i) = cap1
-            modTorledor.SC_Cap2(i) = cap2
+            If mIsolidoption = 1 Then SC_Solcon(i) = SC_Solcon(i) / mLsratio
+            SC_Ssa(i) = sissa
+            SC_Cap1(i) = cap1
+            SC_Cap2(i) = cap2
             ' Iads 0, 1 and 99 skip these checks. The 1e-310 threshold is below the smallest
             ' normal Double, so in effect only zero or negative values fail.
-            If modTorledor.SC_Iads(i) > 1 And modTorledor.SC_Iads(i) <> 99 Then 'no sfc can have
+            If SC_Iads(i) > 1 And SC_Iads(i) <> 99 Then 'no sfc can have
                 'zero capacitance!!
-                If modTorledor.SC_Solcon(i) <= 1.0E-310 Or modTorledor.SC_Ssa(i) <= 1.0E-310 Then
+                If SC_Solcon(i) <= 1.0E-310 Or SC_Ssa(i) <= 1.0E-310 Then
                     ' Leaving here stops reading midway, so the remaining surface records stay
                     ' unread.
-                    modTorledor.Ierr = 4
+                    Ierr = 4
                     Erreur()
                     Exit Sub
-                ElseIf modTorledor.SC_Iads(i) = 2 Or modTorledor.SC_Iads(i) = 3 Or modTorledor.SC_Iads(i) = 5 Or modTorledor.SC_Iads(i) = 6 Then
+                ElseIf SC_Iads(i) = 2 Or SC_Iads(i) = 3 Or SC_Iads(i) = 5 Or SC_Iads(i) = 6 Then
                     ' Capacitances are compared by absolute value, so a negative Cap1 or Cap2
                     ' passes, while site concentration and surface area must be positive.
-                    If System.Math.Abs(modTorledor.SC_Cap1(i)) <= 1.0E-310 Then
-                        modTorledor.Ierr = 4
+                    If System.Math.Abs(SC_Cap1(i)) <= 1.0E-310 Then
+                        Ierr = 4
                         Erreur()
                         Exit Sub
                     End If
                 End If
-                If modTorledor.SC_Iads(i) = 3 Or modTorledor.SC_Iads(i) = 6 Then
-                    If System.Math.Abs(modTorledor.SC_Cap2(i)) <= 1.0E-310 Then
-                        modTorledor.Ierr = 4
+                If SC_Iads(i) = 3 Or SC_Iads(i) = 6 Then
+                    If System.Math.Abs(SC_Cap2(i)) <= 1.0E-310 Then
+                        Ierr = 4
                         Erreur()
                         Exit Sub
                     End If
@@ -168,34 +168,34 @@ Partial Module modMaindrive
 			neydi = i
 			icti2 = False
 			Do 
-				If modTorledor.DL_Counterionvalue(i) = 1 Then kount = kount + 1
+				If DL_Counterionvalue(i) = 1 Then kount = kount + 1
 				' The first surface with a counterion uses the original components j20 and j21, so
 				' copies are made only from the second such surface on. Under Idom 6, surfaces 6
 				' and 7 skip this first pass when SC_Solcon is below 5e-15.
-				If Not (i >= 6 And modTorledor.Idom = 6 And modTorledor.SC_Solcon(i) < 5.0E-15 And icti2 = False) AndAlso (modTorledor.DL_Counterionvalue(i) = 1 And kount > 1.5) Then
+				If Not (i >= 6 And Idom = 6 And SC_Solcon(i) < 5.0E-15 And icti2 = False) AndAlso (DL_Counterionvalue(i) = 1 And kount > 1.5) Then
 					j = j + 1
 					' The offset of two per surface must match the 998/999 shift in
 					' DL_DifReadSpecies; surface 3 gets Idx(j20)+4.
-					modTorledor.Idx(j) = modTorledor.Idx(j20) + 2 * (neydi - 1)
+					Idx(j) = Idx(j20) + 2 * (neydi - 1)
 					comprefix(j) = "(" & VB.Trim(Str(i)) & ")"
-					modTorledor.Gx(j) = modTorledor.Gx(j20)
-					modTorledor.T(j) = modTorledor.T(j20)
-					modTorledor.Reguess(j) = modTorledor.Reguess(j20)
-					modTorledor.X(j) = modTorledor.X(j20)
-					If modTorledor.Idom <> 6 And j21 > 0 Then
+					Gx(j) = Gx(j20)
+					T(j) = T(j20)
+					Reguess(j) = Reguess(j20)
+					X(j) = X(j20)
+					If Idom <> 6 And j21 > 0 Then
 						j = j + 1
-						modTorledor.Idx(j) = modTorledor.Idx(j21) + 2 * (neydi - 1)
+						Idx(j) = Idx(j21) + 2 * (neydi - 1)
 						comprefix(j) = "(" & VB.Trim(Str(i)) & ")"
-						modTorledor.Gx(j) = modTorledor.Gx(j21)
-						modTorledor.T(j) = modTorledor.T(j21)
-						modTorledor.Reguess(j) = modTorledor.Reguess(j21)
-						modTorledor.X(j) = modTorledor.X(j21)
+						Gx(j) = Gx(j21)
+						T(j) = T(j21)
+						Reguess(j) = Reguess(j21)
+						X(j) = X(j21)
 					End If
 				End If
 				' Under Idom 6, surfaces 6 and 7 may get a second pass, numbered 8 and 9, when
 				' SC_Solcon2 exceeds 5e-15. icti2 limits this to one extra pass, and kount also
 				' counts it.
-				If i >= 6 And modTorledor.Idom = 6 And modTorledor.SC_Solcon2(i) > 5.0E-15 And icti2 = False Then
+				If i >= 6 And Idom = 6 And SC_Solcon2(i) > 5.0E-15 And icti2 = False Then
 					icti2 = True
 					neydi = i + 2
 				Else
@@ -259,15 +259,15 @@ Partial Module modMaindrive
 		If ((Not (Len(mMulgen) = 0)) And mMprob = 1) Then
 			Input(1, sdol)
 			If sdol = "Diagram" Then
-				modTorledor.DI_Diagram = True
-				Input(1, modTorledor.DI_Mode)
-				Input(1, modTorledor.DI_Yaxis)
+				DI_Diagram = True
+				Input(1, DI_Mode)
+				Input(1, DI_Yaxis)
 				Input(1, mDI_Nopoints)
 				Input(1, mDI_Start)
 				Input(1, mDI_Inc)
-				Input(1, modTorledor.DI_Nocomp)
-				For i = 1 To modTorledor.DI_Nocomp
-					Input(1, modTorledor.DI_Compname(i))
+				Input(1, DI_Nocomp)
+				For i = 1 To DI_Nocomp
+					Input(1, DI_Compname(i))
 				Next i
 				' sdol now holds the line after the diagram component names, and that is the value
 				' the headers below write.
@@ -277,63 +277,63 @@ Partial Module modMaindrive
 				FileOpen(11, "didata.out", OpenMode.Output)
 			End If
 			
-			Input(1, modTorledor.Countess)
-			Input(1, modTorledor.Coname(1))
-			If modTorledor.Detout = 0 Then
+			Input(1, Countess)
+			Input(1, Coname(1))
+			If Detout = 0 Then
 				WriteLine(6, "This is a multi-problem / sweep file. Below is information on selected sweep results")
 				WriteLine(6, "This file contains " & CStr(sweno) & " problems")
-				WriteLine(6, mMulgen, sdol, modTorledor.Countess, modTorledor.Coname(1))
+				WriteLine(6, mMulgen, sdol, Countess, Coname(1))
 			End If
-			WriteLine(25, sweno, modTorledor.Countess)
+			WriteLine(25, sweno, Countess)
 			' Order decides: a name ending in "(g)" is a partial pressure even under a total or
 			' activity sweep, and pH never gets the total or log activity type.
-			If (Right(modTorledor.Coname(1), 3) = "(g)") Then
-				modTorledor.Cotype(1) = "Partial pressure"
-			ElseIf (((mSweep = "TOTAL CONC") And (modTorledor.Coname(1) <> "pH")) Or (mOnlymultioption = "TD")) Then 
-				modTorledor.Cotype(1) = "Total dissolved"
-			ElseIf modTorledor.Coname(1) = "Eh" Then 
-				modTorledor.Cotype(1) = "mV"
-			ElseIf (mSweep = "ACTIVITY") And (modTorledor.Coname(1) <> "pH") Then 
-				modTorledor.Cotype(1) = "Log Activity"
+			If (Right(Coname(1), 3) = "(g)") Then
+				Cotype(1) = "Partial pressure"
+			ElseIf (((mSweep = "TOTAL CONC") And (Coname(1) <> "pH")) Or (mOnlymultioption = "TD")) Then 
+				Cotype(1) = "Total dissolved"
+			ElseIf Coname(1) = "Eh" Then 
+				Cotype(1) = "mV"
+			ElseIf (mSweep = "ACTIVITY") And (Coname(1) <> "pH") Then 
+				Cotype(1) = "Log Activity"
 			End If
 			
 			' An empty type becomes a single space so the types row in unit 25 keeps a column for
 			' the first component.
-			If modTorledor.Cotype(1) = vbNullString Then modTorledor.Cotype(1) = " "
-			modTorledor.Ermsg = "no"
+			If Cotype(1) = vbNullString Then Cotype(1) = " "
+			Ermsg = "no"
 			
-			For j = 2 To modTorledor.Countess
-				Input(1, modTorledor.Coname(j))
-				Input(1, modTorledor.Cotype(j))
-				If modTorledor.Detout = 0 Then
-					WriteLine(6, modTorledor.Coname(j), modTorledor.Cotype(j))
+			For j = 2 To Countess
+				Input(1, Coname(j))
+				Input(1, Cotype(j))
+				If Detout = 0 Then
+					WriteLine(6, Coname(j), Cotype(j))
 				End If
 			Next j
 			
 			' Unit 25 gets two header rows: names with a trailing "Error message?" column, then
 			' types with a blank under that column.
-			For j = 1 To modTorledor.Countess
-				Write(25, modTorledor.Coname(j))
+			For j = 1 To Countess
+				Write(25, Coname(j))
 			Next j
 			
 			Write(25, "Error message?")
 			Print(25, vbCrLf)
 			
-			For j = 1 To modTorledor.Countess
-				Write(25, modTorledor.Cotype(j))
+			For j = 1 To Countess
+				Write(25, Cotype(j))
 			Next j
 			
 			Write(25, " ")
 			Print(25, vbCrLf)
 			' ReDim without Preserve, so any earlier sweep values are cleared.
-			ReDim modTorledor.Sweepvalue(modTorledor.Countess)
-			If modTorledor.DI_Diagram Then
+			ReDim Sweepvalue(Countess)
+			If DI_Diagram Then
 				FileOpen(20, "vmint2.out", OpenMode.Output)
 				WriteLine(20, "This is a multi-problem / sweep file. Below is information on selected sweep results")
 				WriteLine(20, "This file contains " & CStr(sweno) & " problems")
-				WriteLine(20, mMulgen, sdol, modTorledor.Countess, modTorledor.Coname(1))
-				For j = 2 To modTorledor.Countess
-					WriteLine(20, modTorledor.Coname(j), modTorledor.Cotype(j))
+				WriteLine(20, mMulgen, sdol, Countess, Coname(1))
+				For j = 2 To Countess
+					WriteLine(20, Coname(j), Cotype(j))
 				Next j
 				FileClose(20)
 			End If
@@ -440,10 +440,10 @@ Partial Module modMaindrive
 		
 		' i is both loop variable and result. It returns the last position whose Idy equals the
 		' first titrated component, or 0 when none matches.
-		Min = modTorledor.Nn(1) + modTorledor.Nn(2) + modTorledor.Nn(3) + modTorledor.Nn(4) + modTorledor.Nn(5) + modTorledor.Nn(6)
+		Min = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
 		If Min >= 1 Then
 			For i = 1 To Min
-				If modTorledor.Idy(i) = mIdxtitr(1) Then mkk = i
+				If Idy(i) = mIdxtitr(1) Then mkk = i
 			Next i
 			i = mkk
 		Else
@@ -469,10 +469,10 @@ Partial Module modMaindrive
 		'
 		
 		Dim min As Integer
-        Min = modTorledor.Nn(1) + modTorledor.Nn(2) + modTorledor.Nn(3) + modTorledor.Nn(4) + modTorledor.Nn(5) + modTorledor.Nn(6)
+        Min = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
 		If Min < 1 Then
 			'  No secondary species, not ion-exchange or sorption
-			modTorledor.Iady = 0
+			Iady = 0
 			Exit Sub
 		End If
 		
@@ -481,7 +481,7 @@ Partial Module modMaindrive
 		' Scanning from the end means the highest matching index wins when an idy occurs more than
 		' once.
 		For i = Min To 1 Step -1
-            If modTorledor.Idy(i) = idtt Then
+            If Idy(i) = idtt Then
                 looper = True
                 Exit For
             End If
@@ -489,10 +489,10 @@ Partial Module modMaindrive
 
         If looper = False Then
             '  Return a iady = 0
-            modTorledor.Iady = 0
+            Iady = 0
         Else
             ' It is the one we seek, move onto the next thing
-            modTorledor.Iady = i
+            Iady = i
         End If
         Exit Sub
     End Sub
@@ -544,7 +544,7 @@ Partial Module modMaindrive
 				' Dbnamecheck leaves "no" when the file is not found. The sub then returns with
 				' Ierr 14 without calling Erreur, so the caller must test Ierr.
 				If mCounterdabase(j) = "no" Then 'is found in chemdat for each
-					modTorledor.Ierr = 14 'component
+					Ierr = 14 'component
 					Exit Sub
 				End If
 			End If
@@ -559,18 +559,18 @@ Partial Module modMaindrive
 			' Check if no counterion is included in system
 			'*********************************************
 
-            If modTorledor.DL_Counterionvalue(j) <> 1 Then GoTo L1
+            If DL_Counterionvalue(j) <> 1 Then GoTo L1
             ' An empty database name turns the counterion off for this surface, so later reads of
             ' DL_Counterionvalue treat it as absent.
             If Len(mCounterdabase(j)) = 0 Then
-                modTorledor.DL_Counterionvalue(j) = 0
+                DL_Counterionvalue(j) = 0
                 GoTo L1
             End If
 
             '************************************************
             ' if there is a counterion, read in the data
             '************************************************
-            If modTorledor.NICA_Susp And modTorledor.Idom = 6 And j >= 6 Then
+            If NICA_Susp And Idom = 6 And j >= 6 Then
                 FileOpen(22, mCounterdabase(j + 2), OpenMode.Input)
             Else
                 FileOpen(22, mCounterdabase(j), OpenMode.Input)
@@ -605,37 +605,37 @@ Partial Module modMaindrive
                     ' A species naming an element absent from the current component set is
                     ' skipped. Its record is already consumed, so reading continues with the next
                     ' one.
-                    If modTorledor.Iadx = 0 Then GoTo 20 'elements not here, get new species
+                    If Iadx = 0 Then GoTo 20 'elements not here, get new species
                 Next j1
                 i = i + 1 'increment database
                 '********************************
                 ' Redimension the Namn part
                 '********************************
-                ReDim Preserve modTorledor.Namn(i)
+                ReDim Preserve Namn(i)
                 ' Namn is resized before this check, so it can already hold more than 4000 entries
                 ' when the error is raised.
                 If i > 4000 Then
-                    modTorledor.Ierr = 2
+                    Ierr = 2
                     Erreur()
                     Exit Sub
                 End If
                 ' Each surface's species get their own idy block: isx 123 read for surface 2
                 ' becomes 2123, and for the second pass of surface 6 (anfang 8) it becomes 8123.
-                modTorledor.Idy(i) = isx + (1000 * anfang)
-                modTorledor.Gk(i) = gsx
-                modTorledor.Dha(i) = dhc
+                Idy(i) = isx + (1000 * anfang)
+                Gk(i) = gsx
+                Dha(i) = dhc
                 modTorledor.Dhb(i) = dhb
-                modTorledor.Spcz(i) = zsx
-                modTorledor.Dh(i) = dh1
-                modTorledor.Namn(i) = "(" + VB.Trim(Str(j)) + ")" + stnamex
+                Spcz(i) = zsx
+                Dh(i) = dh1
+                Namn(i) = "(" + VB.Trim(Str(j)) + ")" + stnamex
                 ' The name prefix uses j, not anfang, so second-pass species keep the "(6)" or
                 ' "(7)" prefix and are told apart only by this suffix.
-                If anfang >= 8 Then modTorledor.Namn(i) = modTorledor.Namn(i) + "(s)"
-                modTorledor.Maxgk(i) = CSng(mxgsx)
-                modTorledor.Alkfct(i) = asx
+                If anfang >= 8 Then Namn(i) = Namn(i) + "(s)"
+                Maxgk(i) = CSng(mxgsx)
+                Alkfct(i) = asx
                 For j1 = 1 To jx
                     Call iadxx(indx(j1))
-                    modTorledor.a(i, modTorledor.Iadx) = amx(j1)
+                    a(i, Iadx) = amx(j1)
                 Next j1
                 '****************************************
                 'Finished reading in for all surface adsorptions
@@ -647,7 +647,7 @@ L1:
             ' Under Idom 6, surfaces 6 and 7 with a counterion database are read a second time as 8
             ' and 9 when SC_Solcon2 is positive. instd stops a further pass when control reaches L1
             ' again.
-            If (j >= 6) And (modTorledor.Idom = 6) And (modTorledor.SC_Solcon2(j) > 0.0#) And (instd = False) And modTorledor.DL_Counterionvalue(j) = 1 Then
+            If (j >= 6) And (Idom = 6) And (SC_Solcon2(j) > 0.0#) And (instd = False) And DL_Counterionvalue(j) = 1 Then
                 anfang = j + 2
                 FileOpen(22, mCounterdabase(j), OpenMode.Input)
                 instd = True

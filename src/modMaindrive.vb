@@ -81,52 +81,52 @@ Partial Module modMaindrive
         Dim newProblem As String = "y"
         Dim doneFlag As String = "n"
         mMprob = 0
-        modTorledor.Ierr = 0
-        modTorledor.Ermsg = "no"
+        Ierr = 0
+        Ermsg = "no"
         mStartval2 = 0
-        modTorledor.DL_PermanentSurf = False
-        modTorledor.DL_PermanentInt = False
-        modTorledor.DL_Diffuse = False
-        If modTorledor.Transportoption Then
-            FileOpen(27, modTorledor.Rundirectory & "\tranprob.dat", OpenMode.Input)
+        DL_PermanentSurf = False
+        DL_PermanentInt = False
+        DL_Diffuse = False
+        If Transportoption Then
+            FileOpen(27, Rundirectory & "\tranprob.dat", OpenMode.Input)
             Input(27, probCount)
             ' Transprob is one more than the count read from tranprob.dat. The file is opened,
             ' read once and closed before any problem runs.
-            modTorledor.Transprob = probCount + 1
+            Transprob = probCount + 1
             FileClose(27)
         End If
         Do
             ' VB binds And tighter than Or, so this reads (1..7) Or 14. Those codes end the whole
             ' run. Any other nonzero code drops to the checks below.
-            If modTorledor.Ierr > 0 And modTorledor.Ierr <= 7 Or modTorledor.Ierr = 14 Then
+            If Ierr > 0 And Ierr <= 7 Or Ierr = 14 Then
                 Exit Sub
             End If
             ' Codes above 7 other than 13 drop the current sweep and read the next problem. Code
             ' 13 keeps the sweep going and is cleared before nxtprb.
-            If modTorledor.Ierr > 7 And Not (modTorledor.Ierr = 13) Then
+            If Ierr > 7 And Not (Ierr = 13) Then
                 newProblem = "y"
             End If
-            modTorledor.Lastime = "n"
+            Lastime = "n"
             If newProblem = "y" Then
-                modTorledor.Iprob = 1
+                Iprob = 1
                 mMprob = mMprob + 1
-                modTorledor.K1 = 0
-                modSolve.WriteSweepRow()
+                K1 = 0
+                WriteSweepRow()
                 init()
                 inputt(doneFlag)
-                modSolve.PH_sweep = doneFlag = "n"
+                PH_sweep = doneFlag = "n"
                 ' With charge balancing and components in the Nn(4) or Nn(5) groups, the first
                 ' solve runs without charge optimisation. The loop below turns it on once the
                 ' plain solution has finished.
-                If modTorledor.Chargeoption And modTorledor.Nn(4) + modTorledor.Nn(5) > 0 Then
-                    modTorledor.Chargeoptimized = False
-                    modTorledor.SkipChargeopt = True
+                If Chargeoption And Nn(4) + Nn(5) > 0 Then
+                    Chargeoptimized = False
+                    SkipChargeopt = True
                 Else
-                    modTorledor.SkipChargeopt = False
+                    SkipChargeopt = False
                 End If
                 ' Input errors and the end-of-input flag both stop the run before anything is
                 ' shown on the form.
-                If modTorledor.Ierr <> 0 Then
+                If Ierr <> 0 Then
                     Exit Sub
                 End If
                 If doneFlag = "y" Then
@@ -137,103 +137,103 @@ Partial Module modMaindrive
                 frmMain.DefInstance.lblWork.Text = "Visual MINTEQ is now running..."
                 frmMain.DefInstance.lblWork.Refresh()
             Else
-                If modTorledor.Ierr = 13 Then
-                    modTorledor.Ierr = 0
+                If Ierr = 13 Then
+                    Ierr = 0
                 End If
                 ' A "y" from nxtprb means the sweep is over, so the next pass reads a fresh
                 ' problem.
                 nxtprb(doneFlag)
-                modTorledor.Chargeoptimized = False
+                Chargeoptimized = False
                 If doneFlag = "y" Then
                     newProblem = "y"
                     doneFlag = "n"
                     Continue Do
                 End If
-                modSolve.WriteSweepRow()
+                WriteSweepRow()
             End If
-            If modTorledor.Iprob = 1 Then
+            If Iprob = 1 Then
                 ' When mDprob is 2 or more, prep is skipped for this problem.
                 If mDprob < 2 Then
                     prep()
                 End If
-                modGuess.guess()
+                guess()
             End If
-            If modTorledor.Ierr = 0 Then
+            If Ierr = 0 Then
                 While True
-                    actionText = Trim(modTorledor.Action)
+                    actionText = Trim(Action)
                     mIdumcmp = 0
-                    nFixed = modTorledor.Nxf + modTorledor.Netgain
+                    nFixed = Nxf + Netgain
                     ' Every component is fixed or gained and a solid has just precipitated.
                     ' dummycmp then reworks the saved estimates, and the activities are refreshed
                     ' after kcorr2.
-                    If modTorledor.Action = "precipitated" And nFixed = modTorledor.Nnn Then
+                    If Action = "precipitated" And nFixed = Nnn Then
                         nComp = UBound(gkSave, 1)
                         dummycmp(gkSave)
                         mIdumcmp = 1
                     End If
-                    nComp = modTorledor.Nn(1) + modTorledor.Nn(2)
+                    nComp = Nn(1) + Nn(2)
                     ' Preserve keeps the estimates already saved. Any slots added by a larger
                     ' component count start at zero.
                     ReDim Preserve gkSave(nComp)
                     For idx = 1 To nComp
                         ' Gk is captured once, on the first pass of the first sub-problem. Every
                         ' later pass restarts from those values instead of the last iterate.
-                        If modTorledor.Iter = 0 And modTorledor.Iprob = 1 And mDprob < 2 Then
-                            gkSave(idx) = modTorledor.Gk(idx)
+                        If Iter = 0 And Iprob = 1 And mDprob < 2 Then
+                            gkSave(idx) = Gk(idx)
                         Else
-                            modTorledor.Gk(idx) = gkSave(idx)
+                            Gk(idx) = gkSave(idx)
                         End If
                     Next idx
-                    If modTorledor.Iter = 0 And modTorledor.Iprob = 1 Then
+                    If Iter = 0 And Iprob = 1 Then
                         prep2()
                     End If
                     activh2o()
-                    modGuess.solid()
+                    solid()
                     ' Continue Do goes back to the outer error test. That test ends the run or
                     ' reads a new problem, depending on the code.
-                    If modTorledor.Ierr <> 0 Then
+                    If Ierr <> 0 Then
                         Continue Do
                     End If
-                    modGuess.kcorr2()
+                    kcorr2()
                     If mIdumcmp = 1 Then
-                        modGuess.actvty()
+                        actvty()
                     End If
-                    modSolve.solve()
-                    modSolidx.solidx()
-                    If modTorledor.Ierr <> 0 Then
+                    solve()
+                    solidx()
+                    If Ierr <> 0 Then
                         Continue Do
                     End If
-                    modTorledor.K1 = modTorledor.K1 + 1
+                    K1 = K1 + 1
                     ' Without convergence the fixing method steps 1 to 2 to 3 and then stays at 3
                     ' for further passes.
-                    If modTorledor.Converged = "n" Then
-                        If modTorledor.Fix_mthd = 1 Then
-                            modTorledor.Fix_mthd = 2
-                        ElseIf modTorledor.Fix_mthd = 2 Then
-                            modTorledor.Fix_mthd = 3
+                    If Converged = "n" Then
+                        If Fix_mthd = 1 Then
+                            Fix_mthd = 2
+                        ElseIf Fix_mthd = 2 Then
+                            Fix_mthd = 3
                         End If
-                    ElseIf Not (Trim(modTorledor.Action) = "finished") And chargeLoop = 0 Then
-                        modTorledor.Chargeoptimized = False
+                    ElseIf Not (Trim(Action) = "finished") And chargeLoop = 0 Then
+                        Chargeoptimized = False
                     Else
                         ' A finished run ends here unless a charge-balanced problem still needs
                         ' its optimised pass. In that case SkipChargeopt is cleared and the loop
                         ' solves once more.
-                        If Not (modTorledor.Chargeoption And modTorledor.Nn(4) + modTorledor.Nn(5) > 0 And Not modTorledor.Chargeoptimized) Then
+                        If Not (Chargeoption And Nn(4) + Nn(5) > 0 And Not Chargeoptimized) Then
                             Exit While
                         End If
-                        modTorledor.SkipChargeopt = False
+                        SkipChargeopt = False
                     End If
                 End While
                 ' Lastime is set before the output routines and stays "y" until the next pass
                 ' resets it.
-                modTorledor.Lastime = "y"
-                modOutput.outcmp()
-                modOutput.outspc()
-                modOutput.outpc()
+                Lastime = "y"
+                outcmp()
+                outspc()
+                outpc()
                 ' iap runs with State "both" after the component, species and phase output.
-                modTorledor.State = "both"
-                modSolidx.iap()
-                If modTorledor.Detout = 0 Then
+                State = "both"
+                iap()
+                If Detout = 0 Then
                     WriteLine(6, "")
                     WriteLine(6, "END OF THIS PROBLEM")
                     WriteLine(6, "----------------------------")
@@ -255,102 +255,102 @@ Partial Module modMaindrive
     ''' the previous problem.
     ''' </summary>
     Public Sub init()
-        modTorledor.Fix_mthd = 1
+        Fix_mthd = 1
         System.Array.Clear(mLk2ind, 0, mLk2ind.Length)
-        System.Array.Clear(modTorledor.Nn, 0, modTorledor.Nn.Length)
-        modTorledor.Nnn = 0
-        modTorledor.Xmu = 0
+        System.Array.Clear(Nn, 0, Nn.Length)
+        Nnn = 0
+        Xmu = 0
         ' Tis, Systemph and Cnv_fact get fixed starting values here. Input may change them.
-        modTorledor.Tis = 4
-        modTorledor.Nopen = 0
-        modTorledor.Imin = 0
-        modTorledor.SC_Numads = 0
-        modTorledor.Systemph = 7
-        modTorledor.Sentfromprocedure = Nothing
-        modTorledor.SHM_FAxist = False
-        modTorledor.SHM_HAxist = False
-        System.Array.Clear(modTorledor.SC_Iads, 0, modTorledor.SC_Iads.Length)
-        System.Array.Clear(modTorledor.SC_Iabq, 0, modTorledor.SC_Iabq.Length)
-        System.Array.Clear(modTorledor.SC_Shape, 0, modTorledor.SC_Shape.Length)
-        modTorledor.State = Nothing
-        modTorledor.Lastime = Nothing
-        modTorledor.Iter = 0
-        modTorledor.Cnv_fact = 10
-        System.Array.Clear(modTorledor.C, 0, modTorledor.C.Length)
-        modTorledor.Gc = Nothing
-        System.Array.Clear(modTorledor.Gk, 0, modTorledor.Gk.Length)
-        modTorledor.Gk1 = Nothing
-        System.Array.Clear(modTorledor.Idy, 0, modTorledor.Idy.Length)
-        System.Array.Clear(modTorledor.Spcz, 0, modTorledor.Spcz.Length)
-        System.Array.Clear(modTorledor.Dha, 0, modTorledor.Dha.Length)
-        System.Array.Clear(modTorledor.Dhb, 0, modTorledor.Dhb.Length)
-        System.Array.Clear(modTorledor.Dh, 0, modTorledor.Dh.Length)
-        System.Array.Clear(modTorledor.Maxgk, 0, modTorledor.Maxgk.Length)
-        modTorledor.Namn = Nothing
-        System.Array.Clear(modTorledor.Alkfct, 0, modTorledor.Alkfct.Length)
-        System.Array.Clear(modTorledor.Gamma, 0, modTorledor.Gamma.Length)
-        System.Array.Clear(modTorledor.SHM_Actfraction, 0, modTorledor.SHM_Actfraction.Length)
-        modTorledor.Iso_ncomp = Nothing
-        modTorledor.Iso_id1 = Nothing
-        modTorledor.Iso_id2 = Nothing
-        System.Array.Clear(modTorledor.Gx, 0, modTorledor.Gx.Length)
-        System.Array.Clear(modTorledor.X, 0, modTorledor.X.Length)
-        System.Array.Clear(modTorledor.Idx, 0, modTorledor.Idx.Length)
-        System.Array.Clear(modTorledor.T, 0, modTorledor.T.Length)
-        System.Array.Clear(modTorledor.a, 0, modTorledor.a.Length)
-        System.Array.Clear(modTorledor.B, 0, modTorledor.B.Length)
-        System.Array.Clear(modTorledor.SC_Iads, 0, modTorledor.SC_Iads.Length)
-        System.Array.Clear(modTorledor.SC_Iabq, 0, modTorledor.SC_Iabq.Length)
-        modTorledor.DL_Diffuse = False
-        System.Array.Clear(modTorledor.Idfixed, 0, modTorledor.Idfixed.Length)
-        System.Array.Clear(modTorledor.Idepend, 0, modTorledor.Idepend.Length)
-        System.Array.Clear(modTorledor.Idxopen, 0, modTorledor.Idxopen.Length)
-        System.Array.Clear(modTorledor.Idydum, 0, modTorledor.Idydum.Length)
-        System.Array.Clear(modTorledor.Iexcode, 0, modTorledor.Iexcode.Length)
+        Tis = 4
+        Nopen = 0
+        Imin = 0
+        SC_Numads = 0
+        Systemph = 7
+        Sentfromprocedure = Nothing
+        SHM_FAxist = False
+        SHM_HAxist = False
+        System.Array.Clear(SC_Iads, 0, SC_Iads.Length)
+        System.Array.Clear(SC_Iabq, 0, SC_Iabq.Length)
+        System.Array.Clear(SC_Shape, 0, SC_Shape.Length)
+        State = Nothing
+        Lastime = Nothing
+        Iter = 0
+        Cnv_fact = 10
+        System.Array.Clear(C, 0, C.Length)
+        Gc = Nothing
+        System.Array.Clear(Gk, 0, Gk.Length)
+        Gk1 = Nothing
+        System.Array.Clear(Idy, 0, Idy.Length)
+        System.Array.Clear(Spcz, 0, Spcz.Length)
+        System.Array.Clear(Dha, 0, Dha.Length)
+        System.Array.Clear(Dhb, 0, Dhb.Length)
+        System.Array.Clear(Dh, 0, Dh.Length)
+        System.Array.Clear(Maxgk, 0, Maxgk.Length)
+        Namn = Nothing
+        System.Array.Clear(Alkfct, 0, Alkfct.Length)
+        System.Array.Clear(Gamma, 0, Gamma.Length)
+        System.Array.Clear(SHM_Actfraction, 0, SHM_Actfraction.Length)
+        Iso_ncomp = Nothing
+        Iso_id1 = Nothing
+        Iso_id2 = Nothing
+        System.Array.Clear(Gx, 0, Gx.Length)
+        System.Array.Clear(X, 0, X.Length)
+        System.Array.Clear(Idx, 0, Idx.Length)
+        System.Array.Clear(T, 0, T.Length)
+        System.Array.Clear(a, 0, a.Length)
+        System.Array.Clear(B, 0, B.Length)
+        System.Array.Clear(SC_Iads, 0, SC_Iads.Length)
+        System.Array.Clear(SC_Iabq, 0, SC_Iabq.Length)
+        DL_Diffuse = False
+        System.Array.Clear(Idfixed, 0, Idfixed.Length)
+        System.Array.Clear(Idepend, 0, Idepend.Length)
+        System.Array.Clear(Idxopen, 0, Idxopen.Length)
+        System.Array.Clear(Idydum, 0, Idydum.Length)
+        System.Array.Clear(Iexcode, 0, Iexcode.Length)
         System.Array.Clear(mIconflct, 0, mIconflct.Length)
-        modTorledor.Ipta = Nothing
-        modTorledor.Jpta = Nothing
-        modTorledor.Imax = Nothing
-        modTorledor.Jmax = Nothing
-        System.Array.Clear(modTorledor.Stoica, 0, modTorledor.Stoica.Length)
-        System.Array.Clear(modTorledor.Maxgk, 0, modTorledor.Maxgk.Length)
-        System.Array.Clear(modTorledor.Newexcl, 0, modTorledor.Newexcl.Length)
-        System.Array.Clear(modTorledor.Reguess, 0, modTorledor.Reguess.Length)
-        System.Array.Clear(modTorledor.DL_M998, 0, modTorledor.DL_M998.Length)
-        System.Array.Clear(modTorledor.DL_M999, 0, modTorledor.DL_M999.Length)
+        Ipta = Nothing
+        Jpta = Nothing
+        Imax = Nothing
+        Jmax = Nothing
+        System.Array.Clear(Stoica, 0, Stoica.Length)
+        System.Array.Clear(Maxgk, 0, Maxgk.Length)
+        System.Array.Clear(Newexcl, 0, Newexcl.Length)
+        System.Array.Clear(Reguess, 0, Reguess.Length)
+        System.Array.Clear(DL_M998, 0, DL_M998.Length)
+        System.Array.Clear(DL_M999, 0, DL_M999.Length)
         ' Clearing Ierr lets a problem that follows a recoverable error start clean.
-        modTorledor.Ierr = 0
-        modTorledor.Iflag = 0
-        modTorledor.K1 = 0
-        modTorledor.SHM_M1398 = 0
-        modTorledor.SHM_M1399 = 0
-        System.Array.Clear(modTorledor.SHM_Gelfraction, 0, modTorledor.SHM_Gelfraction.Length)
-        modTorledor.BLMoption = False
-        modTorledor.Chargeoption = False
-        modTorledor.Chargeoptimized = False
-        modTorledor.SkipChargeopt = False
-        modTorledor.Cationsum = 0
-        modTorledor.Anionsum = 0
-        modTorledor.Aa = 0
-        modTorledor.Bb = 0
-        modTorledor.Netgain = 0
-        modTorledor.Nexclude = 0
-        modTorledor.Nxf = 0
-        modTorledor.Action = Nothing
-        modTorledor.Converged = Nothing
+        Ierr = 0
+        Iflag = 0
+        K1 = 0
+        SHM_M1398 = 0
+        SHM_M1399 = 0
+        System.Array.Clear(SHM_Gelfraction, 0, SHM_Gelfraction.Length)
+        BLMoption = False
+        Chargeoption = False
+        Chargeoptimized = False
+        SkipChargeopt = False
+        Cationsum = 0
+        Anionsum = 0
+        Aa = 0
+        Bb = 0
+        Netgain = 0
+        Nexclude = 0
+        Nxf = 0
+        Action = Nothing
+        Converged = Nothing
         ' The solver's own state is reset together with the shared arrays.
-        modSolve.inite()
+        inite()
         mNprob = 0
         mNctitr = 0
         mStartval2 = 0
         mDprob = 0
-        modTorledor.DI_Diagram = False
+        DI_Diagram = False
         mOnlymultioption = Nothing
-        modTorledor.Isodatabase = Nothing
-        modTorledor.Isomodeltype = Nothing
-        modTorledor.NICA_Susp = False
+        Isodatabase = Nothing
+        Isomodeltype = Nothing
+        NICA_Susp = False
         System.Array.Clear(mIdxtitr, 0, mIdxtitr.Length)
         System.Array.Clear(mStotitr, 0, mStotitr.Length)
-        System.Array.Clear(modTorledor.Stoica, 0, modTorledor.Stoica.Length)
+        System.Array.Clear(Stoica, 0, Stoica.Length)
     End Sub
 End Module
