@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports Microsoft.VisualBasic.Compatibility
 Partial Module modMaindrive
     Private siteno As Integer
     Private idtu As Integer

@@ -1,7 +1,6 @@
 Imports System
 Imports System.IO
 Imports VB = Microsoft.VisualBasic
-Imports Microsoft.VisualBasic.Compatibility
 
 Partial Module modMaindrive
     '---------------------------------------------------------------------------------------
