@@ -417,7 +417,6 @@ CLOSEDLOOP:
         ' Set before the early exits, so it holds even when the series ends.
         Fix_mthd = 1
 
-        Dim i As Integer
         Dim k As Integer
         Dim ibr As Integer
         Dim ksave As Integer

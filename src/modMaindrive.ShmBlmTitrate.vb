@@ -11,9 +11,9 @@ Partial Module modMaindrive
     Public Sub SHM_Gelspecies(ByRef i As Integer, ByRef vmt21 As Boolean)
         'formal routine
         Dim xgk, s3, zact As Single
-        Dim iio, iprt, ipf, nupts, nn As Integer
+        Dim iio, iprt, nupts As Integer
         Dim n As Short
-        Dim xhag, xhbg, sg, cpg As Single
+        Dim xhag, xhbg As Single
         Dim xa, dhg As Double
         Dim name, vmt1, vmt2 As String
         Dim xpk1, xlk1, xalfct As Single
@@ -104,10 +104,10 @@ Line1:
     'BLM_readBLMdatabase
     Public Sub BLM_Readspecies(ByRef i As Integer, ByVal blmdatabase As String)
         'formal routine
-        Dim xgk, s3, zact As Single
-        Dim iio, iprt, ipf, nupts, nn As Integer
+        Dim zact As Single
+        Dim iio, iprt, nupts As Integer
         Dim n As Short
-        Dim xhag, xhbg, sg, cpg As Single
+        Dim xhag, xhbg As Single
         Dim xa, dhg As Double
         Dim name As String
         Dim xpk1, xlk1, xalfct As Single
@@ -378,10 +378,8 @@ Line1:  'read the data file
     '--------------------------------------------------------------------------------------
     Public Sub SHM_readshmsites(ByRef cdabase As String, ByRef sitedabase As String)
         Dim j, i As Integer
-        Dim dum1 As Single
         ' name is sized 10, so at most 10 site sets are read.
         Dim name(10) As String
-        Dim dum2 As String
 
 
         'opens the sit file
@@ -578,7 +576,7 @@ Line1:  'read the data file
     End Sub
     '--------------------------------------------------------------------------------
     Public Sub SHM_SplitUpComponents(ByRef ii As Integer, ByRef j As Integer)
-        Dim m, n, ifg, iud As Integer
+        Dim m, n, iud As Integer
         Dim xum, xam, zt, xbm As Double
         Dim psh(2) As Integer
         'formal routine

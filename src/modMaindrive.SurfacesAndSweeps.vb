@@ -21,7 +21,6 @@ Partial Module modMaindrive
         Dim cap1 As Double
         Dim cap2 As Double
         Dim iplane As Short
-        Dim j As Integer
 
         ' Surface 1's Iads and Iabq are not read here; each further surface supplies an Iads then
         ' an Iabq value.
@@ -213,10 +212,7 @@ Partial Module modMaindrive
 		Dim i As Integer
 		Dim j As Integer
 		Dim Sweepname(40) As String
-		Dim filename As String
 		Dim k As Integer
-		Dim m As Integer
-		Dim n As Integer
 		
 		If TypeOf sdol Is String Then
 			If ((Len(mMulgen) <> 0 And mMulgen <> "Only multi") And (sdol = "MULTI / SWEEP")) Then
@@ -387,7 +383,6 @@ Partial Module modMaindrive
 		'**********************************************************************
 		
 		Dim i As Short
-		Dim kl, kw, kx, ky, kz, kv As Short
 		
 		' Surfaces 2 to 5 add 100000 per surface after the first to idyt, and move ids 810 to 819
 		' by 10 per surface; 812 on surface 3 becomes 832. Counters outside 2 to 8 change nothing.
@@ -434,7 +429,6 @@ Partial Module modMaindrive
 		'**  This sub is called to get idyt for the species***
 		'*****************************************************
 		
-		Dim k As Integer
 		Dim Min As Integer
 		Dim mkk As Integer
 		
