@@ -198,7 +198,7 @@ Partial Module modMaindrive
             If Idom = 6 Then Gk_Orig(i) = Gk_Orig(i) - Dh(i) * Vh
         Next i
 
-        tt0dd = CSng(Tempk - 273.16)
+        tt0dd = Tempk - 273.16
 
         For i = 1 To Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
             ' Rows with ids in this range keep whatever Aqflag2 they already had.
@@ -238,7 +238,7 @@ Partial Module modMaindrive
             Input(7, kt)
             Equations_versionforVMINTEQ = True
         Else
-            kt = CInt(header)
+            kt = header
         End If
 
 OPENLOOP:
@@ -294,7 +294,7 @@ OPENLOOP:
         ' Records for species not in the current problem (Iady = 0) are skipped.
         If l = 0 Then GoTo OPENLOOP
         sphidd = 298.16
-        foutd = CSng(sphidd)
+        foutd = sphidd
 
         ' log K(T) = A + B·T + C/T + D·log10 T + E·T² + F/T² + G/√T; the change from 298.16 K to
         ' Tempk is the correction. With only B = 0.01 and Tempk = 308.16, the change is 0.01 × 10
@@ -486,7 +486,7 @@ CLOSEDLOOP:
         If Detout <> 1 Then
 
 
-            WriteLine(6, "This is the beginning of Sweep no. " & CStr(Iprob) & " in the series of " & CStr(mNprob))
+            WriteLine(6, "This is the beginning of Sweep no. " & Iprob & " in the series of " & mNprob)
 
             If mSweep = "ACTIVITY" Then
                 If mIdxtitr(1) = 330 Then

@@ -191,7 +191,7 @@ Partial Module modMaindrive
                 If Math.Abs(a(mm, iii)) > 1.0E-39F Then
                     irnit(nomorat) = irnit(nomorat) + 1
                     aaa = irnit(nomorat)
-                    irat1(nomorat, aaa) = CShort(Idx(iii))
+                    irat1(nomorat, aaa) = Idx(iii)
                 End If
             Next iii
         Next mm

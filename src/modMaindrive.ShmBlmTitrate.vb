@@ -70,10 +70,10 @@ Line1:
         'modify array size
 
         'assign data to arraies
-        Dha(i) = CSng(xhag)
-        Dhb(i) = CSng(xhbg)
-        Spcz(i) = CSng(zact)
-        Dh(i) = CSng(dhg)
+        Dha(i) = xhag
+        Dhb(i) = xhbg
+        Spcz(i) = zact
+        Dh(i) = dhg
         ' In suspension mode, the name gets the FA label and a phase suffix taken from its first
         ' component.
         If SHM_Mode = "Suspension" Then 'ajoute protection si non amine melange ne gonfle pas
@@ -87,11 +87,11 @@ Line1:
         Namn(i) = name
 
         ' The log value is stored as a constant, so xpk1 = 2 gives 100.
-        Maxgk(i) = (10 ^ CSng(xpk1))
+        Maxgk(i) = (10 ^ xpk1)
         Alkfct(i) = xalfct
         For n = 1 To nupts
             iadxx(ido(n))
-            modTorledor.a(i, Iadx) = CSng(coef(n))
+            modTorledor.a(i, Iadx) = coef(n)
         Next
         ' The first component decides whether the HA or the FA constant is used.
         If ido(1) = 1399 Then xgk = mLogkch Else xgk = mLogkcf
@@ -166,14 +166,14 @@ Line1:  'read the data file
         ' Unlike gel species, xa is used unchanged as the constant.
         Gk(i) = xa
         Spcz(i) = zact
-        Dh(i) = CSng(dhg)
+        Dh(i) = dhg
         If xlk1 = 1 Then Aqflag2(i) = 2 Else Aqflag2(i) = 0
         Namn(i) = name
-        Maxgk(i) = (10 ^ CSng(xpk1))
+        Maxgk(i) = (10 ^ xpk1)
         Alkfct(i) = xalfct
         For n = 1 To nupts
             iadxx(ido(n))
-            modTorledor.a(i, Iadx) = CSng(coef(n))
+            modTorledor.a(i, Iadx) = coef(n)
         Next
         GoTo Line1
     End Sub
@@ -520,9 +520,9 @@ Line1:  'read the data file
         at(3) = 1
         ' With mBinos = 3, the bounds are 4, 7 and 10: r10 from 1 to 3 is site 1, 4 to 6 is site
         ' 2, and so on.
-        j = CShort(mBinos(nosetsi)) + 1
-        k = 2 * CShort(mBinos(nosetsi)) + 1
-        inc = 3 * CShort(mBinos(nosetsi)) + 1
+        j = mBinos(nosetsi) + 1
+        k = 2 * mBinos(nosetsi) + 1
+        inc = 3 * mBinos(nosetsi) + 1
         'determine to which hetero site the bidentate surf complex belongs to
         If r10 < j Then
             r100 = r10
@@ -604,7 +604,7 @@ Line1:  'read the data file
         If SHM_FAxist = True Then
             'total carbo conc from the database is assigned to the first surface species in the first surface site
             Idx(m) = 1111 + 20 * (1 - 1)
-            SHM_TFa = CSng(T(m))
+            SHM_TFa = T(m)
             'concentration correction for HA and FA
             zt = 10 + 0.1 * mConcbfa
             xum = 2.5 / zt

@@ -355,7 +355,7 @@ Partial Module modMaindrive
             SC_Radius(7) = mfFAinSolidHS * SC_Radius(6) + mfHAinSolidHS * SC_Radius(7)
             SC_Cap1(7) = mfFAinSolidHS * SC_Cap1(6) + mfHAinSolidHS * SC_Cap1(7)
             SC_Ssa(7) = mfFAinSolidHS * SC_Ssa(6) + mfHAinSolidHS * SC_Ssa(7)
-            mConcbha = CSng(mfFAinSolidHS * mConcbfa + mfHAinSolidHS * mConcbha)
+            mConcbha = mfFAinSolidHS * mConcbfa + mfHAinSolidHS * mConcbha
             sVcon(7) = mfFAinSolidHS * sVcon(6) + mfHAinSolidHS * sVcon(7)
             sVis(7) = mfFAinSolidHS * sVis(6) + mfHAinSolidHS * sVis(7)
             fraction(7) = mfFAinSolidHS * fraction(6) + mfHAinSolidHS * fraction(7)
@@ -366,7 +366,7 @@ Partial Module modMaindrive
             SC_Radius(6) = mfFAinDissolvedHS * SC_Radius(8) + mfHAinDissolvedHS * SC_Radius(9)
             SC_Cap1(6) = mfFAinDissolvedHS * SC_Cap1(8) + mfHAinDissolvedHS * SC_Cap1(9)
             SC_Ssa(6) = mfFAinDissolvedHS * SC_Ssa(8) + mfHAinDissolvedHS * SC_Ssa(9)
-            mConcbfa = CSng(mfFAinDissolvedHS * sCD1f + mfHAinDissolvedHS * sCD1h)
+            mConcbfa = mfFAinDissolvedHS * sCD1f + mfHAinDissolvedHS * sCD1h
             sVcon(6) = mfFAinDissolvedHS * sVcon(8) + mfHAinDissolvedHS * sVcon(9)
             sVis(6) = mfFAinDissolvedHS * sVis(8) + mfHAinDissolvedHS * sVis(9)
             fraction(6) = mfFAinDissolvedHS * fraction(8) + mfHAinDissolvedHS * fraction(9)
@@ -399,19 +399,19 @@ Partial Module modMaindrive
                     ' Spreads fraction(k) over four constants centred on sVcon(k). The factor
                     ' (2*j-5)/6 runs -1/2, -1/6, 1/6, 1/2. For example, sVcon = 4 and fraction = 3
                     ' give 5.5, 4.5, 3.5 and 2.5.
-                    mLogkfa(j) = CSng(sVcon(k) - fraction(k) * (2 * j - 5) / 6)
+                    mLogkfa(j) = sVcon(k) - fraction(k) * (2 * j - 5) / 6
                 Next j
                 For j = 5 To 8
                     ' Same spread for j = 5 to 8, since (2*j-13)/6 runs -1/2 to 1/2. Here the
                     ' constants centre on sVis(k) with width sKD1f(k).
-                    mLogkfa(j) = CSng(sVis(k) - sKD1f(k) * (2 * j - 13) / 6)
+                    mLogkfa(j) = sVis(k) - sKD1f(k) * (2 * j - 13) / 6
                 Next j
             ElseIf k = 7 Then
                 For j = 1 To 4
-                    mLogkha(j) = CSng(sVcon(k) - fraction(k) * (2 * j - 5) / 6)
+                    mLogkha(j) = sVcon(k) - fraction(k) * (2 * j - 5) / 6
                 Next j
                 For j = 5 To 8
-                    mLogkha(j) = CSng(sVis(k) - sKD1f(k) * (2 * j - 13) / 6)
+                    mLogkha(j) = sVis(k) - sKD1f(k) * (2 * j - 13) / 6
                 Next j
             End If
         Next k

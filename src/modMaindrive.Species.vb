@@ -107,7 +107,7 @@ Partial Module modMaindrive
                 Exit Do
             End If
 
-            ltype = CShort(Input) 'Read ltype
+            ltype = Input 'Read ltype
 
             FileSystem.Input(1, ntype) 'Read ntype
 
@@ -115,7 +115,7 @@ Partial Module modMaindrive
             If ltype > 6 Then
                 Ierr = 5
                 If Detout = 0 Then
-                    Call WriteLine(6, "Error in input file; ltype = " & CStr(ltype) & ", ntype = " & CStr(ntype))
+                    Call WriteLine(6, "Error in input file; ltype = " & ltype & ", ntype = " & ntype)
                 End If
                 Call Erreur()
                 Exit Sub
@@ -238,7 +238,7 @@ Partial Module modMaindrive
                                         Aqflag(j) = logkt
                                     End If
                                 End If
-                                If Math.Abs(dhval) > 1.0E-310 Then Dh(j) = CSng(dhval)
+                                If Math.Abs(dhval) > 1.0E-310 Then Dh(j) = dhval
                                 If Math.Abs(dHr) > 1.0E-310 Then C(j) = dHr
                                 'Check if component id can be checked against Nico's database info and overwrite Nico's info if different
                                 If id <= 1299 And id > 2 And ltype = 3 Then
@@ -260,10 +260,10 @@ Partial Module modMaindrive
                 ' against unit 4.
                 nxcount = nxcount + 1
                 'Put constant part of equation or inequality in dummy arrays
-                xdum(nxcount) = CSng(dhval)
+                xdum(nxcount) = dhval
                 Idydum(nxcount) = id
-                gadum(nxcount) = CSng(logkt)
-                razdum(nxcount) = CSng(dHr)
+                gadum(nxcount) = logkt
+                razdum(nxcount) = dHr
                 typdum(nxcount) = ltype
                 nxdum(nxcount) = 0
 110:        Next i
@@ -315,7 +315,7 @@ Partial Module modMaindrive
                 If itype = Idydum(j) Then 'Equation is already defined
                     ' A reaction that uses any component not in the current set is marked done but
                     ' never added.
-                    For iii = 1 To CShort(n)
+                    For iii = 1 To n
                         Call iadxx(kxdum(iii))
                         If Iadx = 0 Then
                             nxdum(j) = 1 'Not an element of parsec
@@ -346,7 +346,7 @@ Partial Module modMaindrive
                     End If
                     Namn(in1) = namedum
                     Alkfct(in1) = act
-                    For iii = 1 To CShort(n)
+                    For iii = 1 To n
                         Call iadxx(kxdum(iii))
 
                         a(in1, Iadx) = adum(iii)
@@ -411,13 +411,13 @@ Partial Module modMaindrive
                 AdsorptionSpeciesFound = True
             End If
         Else
-            ltype = CShort(Input) 'Read ltype
+            ltype = Input 'Read ltype
 
             'Check whether ltype is recognizable
             If ltype > 6 Then
                 Ierr = 5
                 If Detout = 0 Then
-                    Call WriteLine(6, "Error in input file; ltype = " & CStr(ltype) & ", ntype = " & CStr(ntype))
+                    Call WriteLine(6, "Error in input file; ltype = " & ltype & ", ntype = " & ntype)
                 End If
                 Call Erreur()
                 Exit Sub
@@ -545,7 +545,7 @@ Partial Module modMaindrive
                 ' With 1102 or 1202 as first component, its coefficient sets mcoltyp: 1 mono, 2 or
                 ' 4 bi, 3 tridentate, as the branches below use it.
                 If k2 = 1 And (kxdum(k2) = 1102 Or kxdum(k2) = 1202) Then
-                    mcoltyp = CShort(adum(k2))
+                    mcoltyp = adum(k2)
                 End If
                 ' 1102 and 1202 are checked through 1111 and 1211. For Idom 6 slots with SC_Solcon
                 ' below 5.0E-15, the first component is looked up 2 ids higher.
@@ -564,7 +564,7 @@ Partial Module modMaindrive
                 ' Any component missing from the current set drops the whole species.
                 If Iadx = 0 Then
                     If Detout = 0 Then
-                        Call WriteLine(6, "Could not find component no.  " & CStr(kxdumy) & " in species  " & namedum & " - SPECIES IGNORED")
+                        Call WriteLine(6, "Could not find component no.  " & kxdumy & " in species  " & namedum & " - SPECIES IGNORED")
                     End If
                     GoTo 100
                 End If
@@ -705,14 +705,14 @@ Partial Module modMaindrive
             'Same location
             jscolall = Nn(1) + Nn(2) + Nn(3) + Nn(4) + Nn(5) + Nn(6)
             ' An id already in any group drops the species, unless NICA_Susp is set.
-            For iii = 1 To CShort(jscolall)
+            For iii = 1 To jscolall
                 If NICA_Susp = True Then
                     Exit For
                 End If
                 If Idy(iii) = id Then
                     If Detout = 0 Then
                         'Component was already defined
-                        Call WriteLine(6, "There is a species in the thermodynamic database with this same ID: " & CStr(id) & " - SPECIES IGNORED")
+                        Call WriteLine(6, "There is a species in the thermodynamic database with this same ID: " & id & " - SPECIES IGNORED")
                     End If
                     GoTo 100
                 End If
@@ -766,7 +766,7 @@ Partial Module modMaindrive
                     End If
 
                     Iso_id1(jscolall) = kxdum(ii)
-                    Iso_logk(jscolall) = CSng(Gk(jscolall))
+                    Iso_logk(jscolall) = Gk(jscolall)
                     If n >= ii + 1 And kxdum(ii + 1) < 1000 Then
                         Iso_id2(jscolall) = kxdum(ii + 1)
                         Iso_ncomp(jscolall) = 2

@@ -277,7 +277,7 @@ Partial Module modMaindrive
 			Input(1, Coname(1))
 			If Detout = 0 Then
 				WriteLine(6, "This is a multi-problem / sweep file. Below is information on selected sweep results")
-				WriteLine(6, "This file contains " & CStr(sweno) & " problems")
+				WriteLine(6, "This file contains " & sweno & " problems")
 				WriteLine(6, mMulgen, sdol, Countess, Coname(1))
 			End If
 			WriteLine(25, sweno, Countess)
@@ -326,7 +326,7 @@ Partial Module modMaindrive
 			If DI_Diagram Then
 				FileOpen(20, "vmint2.out", OpenMode.Output)
 				WriteLine(20, "This is a multi-problem / sweep file. Below is information on selected sweep results")
-				WriteLine(20, "This file contains " & CStr(sweno) & " problems")
+				WriteLine(20, "This file contains " & sweno & " problems")
 				WriteLine(20, mMulgen, sdol, Countess, Coname(1))
 				For j = 2 To Countess
 					WriteLine(20, Coname(j), Cotype(j))
@@ -625,7 +625,7 @@ Partial Module modMaindrive
                 ' The name prefix uses j, not anfang, so second-pass species keep the "(6)" or
                 ' "(7)" prefix and are told apart only by this suffix.
                 If anfang >= 8 Then Namn(i) = Namn(i) + "(s)"
-                Maxgk(i) = CSng(mxgsx)
+                Maxgk(i) = mxgsx
                 Alkfct(i) = asx
                 For j1 = 1 To jx
                     Call iadxx(indx(j1))

@@ -72,10 +72,8 @@ Partial Module modMaindrive
     Private mValinc As Double
 
     Public Sub maind()
-        Dim chargeLoop As Short
         Dim gkSave() As Double
         Dim probCount As Short
-        Dim actionText As String = CStr(0)
         Dim idx, nComp, nFixed As Integer
         Dim newProblem As String = "y"
         Dim doneFlag As String = "n"
@@ -159,14 +157,12 @@ Partial Module modMaindrive
             End If
             If Ierr = 0 Then
                 While True
-                    actionText = Trim(Action)
                     mIdumcmp = 0
                     nFixed = Nxf + Netgain
                     ' Every component is fixed or gained and a solid has just precipitated.
                     ' dummycmp then reworks the saved estimates, and the activities are refreshed
                     ' after kcorr2.
                     If Action = "precipitated" And nFixed = Nnn Then
-                        nComp = UBound(gkSave, 1)
                         dummycmp(gkSave)
                         mIdumcmp = 1
                     End If
@@ -211,7 +207,7 @@ Partial Module modMaindrive
                         ElseIf Fix_mthd = 2 Then
                             Fix_mthd = 3
                         End If
-                    ElseIf Not (Trim(Action) = "finished") And chargeLoop = 0 Then
+                    ElseIf Not (Trim(Action) = "finished") Then
                         Chargeoptimized = False
                     Else
                         ' A finished run ends here unless a charge-balanced problem still needs
