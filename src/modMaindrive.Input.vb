@@ -49,7 +49,6 @@ Partial Module modMaindrive
         Dim ict, duminstance As Integer
         Dim Prob As Short
         Dim tempy As Single
-        Dim dum1 As String
         Dim DL_Datbase, surfonly, dlfixed_surf_only_option As Boolean
 
         Tttorigflag = 0
@@ -157,7 +156,6 @@ Partial Module modMaindrive
         ' 273.16 matches the 298.16 reference in Vh, so an input of 25 °C gives no temperature
         ' correction.
         Tempk = tempy + 273.16
-        dum1 = xstart1
         ' This is the van 't Hoff factor (298.16-T)/(298.16·T·ln10·R), with R in kJ/(mol·K). At 25
         ' °C it is exactly 0. At 35 °C it is -10/(298.16·308.16·2.302585·0.008314) ≈ -0.00569.
         Vh = (298.16 - Tempk) / (298.16 * Tempk * 2.302585F * 8.314F * 0.001)

@@ -33,26 +33,26 @@ Partial Module modMaindrive
         Dim sastring As String
         Dim sitedabase As String
         Dim sVcon(9), sVis(9), fraction(9) As Double
-        Dim sConcfa_Renamed As Double
-        Dim sConchaW_Renamed As Double
+        Dim sConcfa As Double
+        Dim sConcha As Double
         Dim sKD1f(9) As Double
         Dim shmb(9) As Single
         Dim dabase(9) As String
 
-        Dim siz_Renamed As Object
+        Dim label As Object
 
         '***************************************************************
         '     newly added input variables                       version 1.7****
         '***************************************************************
-        Input(1, siz_Renamed)
+        Input(1, label)
         ' The two header strings differ only in trailing spaces: one space selects two components
         ' (FA and HA) and two spaces select four (FA, HA and their undissociated parts). Any other
         ' text means one component.
-        If siz_Renamed = "SHM parameters read from: " Then
+        If label = "SHM parameters read from: " Then
             sastring = "y"
             Input(1, dabase(6))
             Input(1, dabase(7))
-        ElseIf siz_Renamed = "SHM parameters read from:  " Then
+        ElseIf label = "SHM parameters read from:  " Then
             sastring = "y3"
             Input(1, dabase(6))
             Input(1, dabase(7))
@@ -66,31 +66,31 @@ Partial Module modMaindrive
         'modified 08-19-03 for V2.3
         'new SHM input order
         ' 1.Total fulvic and humic acid (g/L)
-        Input(1, siz_Renamed)
+        Input(1, label)
         ' This newer layout stores only the summed FA and HA concentration and never scales by
         ' mLsratio.
-        If siz_Renamed = "Total fulvic and humic acid (g/L)" Then
-            Input(1, sConcfa_Renamed) '    FA concentration
-            Input(1, sConchaW_Renamed) '    HA concentration
-            SC_Solcon(6) = sConcfa_Renamed + sConchaW_Renamed
+        If label = "Total fulvic and humic acid (g/L)" Then
+            Input(1, sConcfa) '    FA concentration
+            Input(1, sConcha) '    HA concentration
+            SC_Solcon(6) = sConcfa + sConcha
         Else
             If sastring = "n" Then
                 'one component of SHM
-                Input(1, sConcfa_Renamed)
+                Input(1, sConcfa)
                 ' With solid option 1, concentrations are divided by the liquid/solid ratio, so
                 ' mLsratio must be nonzero.
-                If mIsolidoption = 1 Then sConcfa_Renamed = sConcfa_Renamed / mLsratio
-                SC_Solcon(6) = sConcfa_Renamed
+                If mIsolidoption = 1 Then sConcfa = sConcfa / mLsratio
+                SC_Solcon(6) = sConcfa
             ElseIf sastring = "y" Then
                 'two components of SHM (FA and HA)
-                Input(1, sConcfa_Renamed) '    concentration of fulvic acid
-                Input(1, sConchaW_Renamed) '    concentration of humic acid
+                Input(1, sConcfa) '    concentration of fulvic acid
+                Input(1, sConcha) '    concentration of humic acid
                 If mIsolidoption = 1 Then
-                    sConcfa_Renamed = sConcfa_Renamed / mLsratio
-                    sConchaW_Renamed = sConchaW_Renamed / mLsratio
+                    sConcfa = sConcfa / mLsratio
+                    sConcha = sConcha / mLsratio
                 End If
-                SC_Solcon(6) = sConcfa_Renamed
-                SC_Solcon(7) = sConchaW_Renamed
+                SC_Solcon(6) = sConcfa
+                SC_Solcon(7) = sConcha
             ElseIf sastring = "y3" Then
                 'two components of SHM (FA and HA) plus dissociated, undissociated fraction are read
                 Input(1, SHM_Faconc)  '    concentration of fulvic acid
@@ -123,16 +123,16 @@ Partial Module modMaindrive
             'modified 01-27-04 for V2.7
             If sastring = "n" Then
                 '   SHM database for one component of SHM
-                Input(1, siz_Renamed)
+                Input(1, label)
                 Input(1, mAdabase(6))
             ElseIf sastring = "y" Then
                 '   SHM database for FA and HA
-                Input(1, siz_Renamed)
+                Input(1, label)
                 Input(1, mAdabase(6)) '    name of the FA database
                 Input(1, mAdabase(7)) '    name of the HA database
             ElseIf sastring = "y3" Then
                 '   SHM database for FA, HA plus dissociated, undissociated fraction
-                Input(1, siz_Renamed)
+                Input(1, label)
                 Input(1, mAdabase(6)) '    name of the FA database
                 Input(1, mAdabase(7)) '    name of the HA database
                 Input(1, mAdabase(8)) '    name of the FA database (undissociated)
@@ -141,10 +141,10 @@ Partial Module modMaindrive
         End If
 
         If vmt21 Then
-            Input(1, siz_Renamed)
+            Input(1, label)
             If sastring = "n" Then
                 'first we should check how many counter-ion read in
-                If siz_Renamed = "Counterion information" Then
+                If label = "Counterion information" Then
                     Input(1, DL_Counterionvalue(6)) '    counterion intepretation
                     Input(1, mCounterdabase(6))
                 Else
@@ -154,7 +154,7 @@ Partial Module modMaindrive
                     If DL_Counterionvalue(6) <> 0 Then mCounterdabase(6) = Rundirectory & "\gthumic.cdb"
                 End If
             ElseIf sastring = "y" Then
-                If siz_Renamed = "Counterion information" Then
+                If label = "Counterion information" Then
                     Input(1, DL_Counterionvalue(6)) '    counterion intepretation
                     Input(1, DL_Counterionvalue(7)) '    counterion intepretationn
                     Input(1, mCounterdabase(6))
@@ -167,7 +167,7 @@ Partial Module modMaindrive
                 End If
             ElseIf sastring = "y3" Then
                 'more counterions are input
-                If siz_Renamed = "Counterion information" Then
+                If label = "Counterion information" Then
                     Input(1, DL_Counterionvalue(6)) '    counterion intepretation
                     Input(1, DL_Counterionvalue(7)) '    counterion intepretationn
                     Input(1, DL_Counterionvalue(8)) '    counterion intepretation
@@ -224,11 +224,11 @@ Partial Module modMaindrive
                 End If
                 ' The database is a fixed sequence of label and value fields, and the reads must
                 ' follow that order exactly.
-                Input(15, siz_Renamed)
-                Input(15, siz_Renamed)
+                Input(15, label)
+                Input(15, label)
                 Input(15, shmb(j))
                 'newly added for surface complexation model
-                Input(15, siz_Renamed)
+                Input(15, label)
                 ' Indexes 7, 8 and 9 all write SHM_Sitconcha from SC_Solcon(7), so the value from
                 ' the last file read remains.
                 If j = 6 Then
@@ -238,47 +238,47 @@ Partial Module modMaindrive
                 End If
                 Input(15, i)
                 SC_Cap1(j) = i 'here SHM does not differentiate 1-pK and 2-pK Model
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, SC_Radius(j))
-                Input(15, siz_Renamed)
-                Input(15, siz_Renamed)
-                Input(15, siz_Renamed)
+                Input(15, label)
+                Input(15, label)
+                Input(15, label)
                 Input(15, ssa)
                 SC_Ssa(j) = ssa
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, SHM_Gelfraction(j))
                 If j = 6 Then
-                    Input(15, siz_Renamed)
+                    Input(15, label)
                     Input(15, mConcbfa)
                 ElseIf j = 7 Then
-                    Input(15, siz_Renamed)
+                    Input(15, label)
                     Input(15, mConcbha)
                 ElseIf j = 8 Then
-                    Input(15, siz_Renamed)
+                    Input(15, label)
                     Input(15, sCD1f)
                 ElseIf j = 9 Then
-                    Input(15, siz_Renamed)
+                    Input(15, label)
                     Input(15, sCD1h)
                 End If
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, sVcon(j))
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, sVis(j))
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, fraction(j))
-                Input(15, siz_Renamed)
+                Input(15, label)
                 Input(15, sKD1f(j))
-                Input(15, siz_Renamed)
+                Input(15, label)
                 ' mLogkch is likewise kept only from the last file read after FA.
                 If j = 6 Then
                     Input(15, mLogkcf)
                 Else
                     Input(15, mLogkch)
                 End If
-                Input(15, siz_Renamed)
+                Input(15, label)
                 ' The site database name is read only when its label is non-empty. The last name
                 ' read is used for all components.
-                If Len(siz_Renamed) <> 0 Then
+                If Len(label) <> 0 Then
                     Input(15, sitedabase)
                 End If
                 ' File 15 is closed each pass so the next component's database can reuse the
@@ -295,26 +295,26 @@ Partial Module modMaindrive
             Call SHM_readshmsites(cdabase, sitedabase)
             ' The accumulation-mode line is optional. When present, the label following it is
             ' consumed before the mode.
-            Input(1, siz_Renamed)
-            If siz_Renamed = "Counter-ion accumulation mode" Then
+            Input(1, label)
+            If label = "Counter-ion accumulation mode" Then
                 Input(1, DL_Counteracc)
-                Input(1, siz_Renamed)
+                Input(1, label)
             End If
             Input(1, SHM_Mode)
 
         End If
 
         'modified 08-19-03 for version 2.3
-        If siz_Renamed = "Model mode and heterogeneity indices" Then
+        If label = "Model mode and heterogeneity indices" Then
             Input(1, mLk2ind(1))
         End If
         Input(1, mLk2ind(2))
 
         ' These three fields are read and discarded.
         If vmt30 Then
-            Input(1, siz_Renamed)
-            Input(1, siz_Renamed)
-            Input(1, siz_Renamed)
+            Input(1, label)
+            Input(1, label)
+            Input(1, label)
         End If
         ' Reading these overwrites SHM_Faconc from the four-component input.
         If SHM_Mode = "Suspension" And vmt40 = False Then

@@ -19,7 +19,7 @@ Partial Module modMaindrive
         Dim id As Integer
         Dim itype As Integer
         Dim n As Integer
-        Dim Input As Object
+        Dim firstfield As Object
         Dim surftens As Single
         Dim lk2in As Single
         Dim jcolum As Short
@@ -101,15 +101,15 @@ Partial Module modMaindrive
         Gaspress_Only = False 'initializes gas pressures
 
         Do
-            FileSystem.Input(1, Input)
+            Input(1, firstfield)
 
-            If Len(Input) = 0 Then 'If nothing more, finish
+            If Len(firstfield) = 0 Then 'If nothing more, finish
                 Exit Do
             End If
 
-            ltype = Input 'Read ltype
+            ltype = firstfield 'Read ltype
 
-            FileSystem.Input(1, ntype) 'Read ntype
+            Input(1, ntype) 'Read ntype
 
             'Check whether ltype is recognizable
             If ltype > 6 Then
@@ -133,11 +133,11 @@ Partial Module modMaindrive
                 ' ltype 4 lines carry an extra reaction-enthalpy field before the formula. With
                 ' mIsolidoption 1 it is divided by mLsratio.
                 If ltype = 4 Then
-                    FileSystem.Input(1, id) 'Read id
-                    FileSystem.Input(1, logkt) 'Read log k
-                    FileSystem.Input(1, dhval) 'Read dH
-                    FileSystem.Input(1, dHr) 'Read dHr
-                    FileSystem.Input(1, dum2) 'Read formula
+                    Input(1, id) 'Read id
+                    Input(1, logkt) 'Read log k
+                    Input(1, dhval) 'Read dH
+                    Input(1, dHr) 'Read dHr
+                    Input(1, dum2) 'Read formula
                     If mIsolidoption = 1 Then
                         dHr = dHr / mLsratio
                     End If
@@ -159,17 +159,17 @@ Partial Module modMaindrive
                             dum1 = "/PSId(7)"
                         End If
                     Else
-                        FileSystem.Input(1, id) 'Read id
-                        FileSystem.Input(1, logkt) 'Read log k
-                        FileSystem.Input(1, dhval) 'Read dH
-                        FileSystem.Input(1, dum1) 'Read formula or gas pressure
+                        Input(1, id) 'Read id
+                        Input(1, logkt) 'Read log k
+                        Input(1, dhval) 'Read dH
+                        Input(1, dum1) 'Read formula or gas pressure
 
                     End If
                     'new stuff for gases
                     If (ltype = 3 Or ltype = 5) And Not (VarType(dum1) = VariantType.String) Then
                         Gascount += 1
                         Gaspress(Gascount) = dum1
-                        FileSystem.Input(1, dum2)
+                        Input(1, dum2)
                         Gasp_id(Gascount) = dum2
 
                         logkt -= Gaspress(Gascount)
@@ -279,25 +279,25 @@ Partial Module modMaindrive
             ' Unit 4 records differ from the adsorption databases: act and the component count
             ' come before the pairs, and ccve plus two text fields end each record.
             Seek(4, 1) 'Read constant part from unit 4
-30:         FileSystem.Input(4, itype)
-            FileSystem.Input(4, namedum)
-            FileSystem.Input(4, dhin)
-            FileSystem.Input(4, logkt)
-            FileSystem.Input(4, surftens)
-            FileSystem.Input(4, lk2in)
-            FileSystem.Input(4, spczin)
-            FileSystem.Input(4, dhain)
-            FileSystem.Input(4, dhbin)
-            FileSystem.Input(4, act)
-            FileSystem.Input(4, n)
+30:         Input(4, itype)
+            Input(4, namedum)
+            Input(4, dhin)
+            Input(4, logkt)
+            Input(4, surftens)
+            Input(4, lk2in)
+            Input(4, spczin)
+            Input(4, dhain)
+            Input(4, dhbin)
+            Input(4, act)
+            Input(4, n)
 
             For k2 = 1 To n
-                FileSystem.Input(4, adum(k2))
-                FileSystem.Input(4, kxdum(k2))
+                Input(4, adum(k2))
+                Input(4, kxdum(k2))
             Next k2
-            FileSystem.Input(4, ccve)
-            FileSystem.Input(4, dum3)
-            FileSystem.Input(4, dum3)
+            Input(4, ccve)
+            Input(4, dum3)
+            Input(4, dum3)
 
             ' A record with itype 0 ends the database. Reaching it while a buffered species is
             ' still unmatched raises error 3.
@@ -390,16 +390,16 @@ Partial Module modMaindrive
         ' Once check is set, nothing more is read from unit 1, and "END" makes the next pass
         ' finish.
         If check = False Then
-            FileSystem.Input(1, Input)
+            Input(1, firstfield)
         Else
-            Input = "END"
+            firstfield = "END"
         End If
 
         icat = 0
         jscolx = 0
         ntype = 0
 
-        If TypeOf Input Is String Then
+        If TypeOf firstfield Is String Then
             ' And binds tighter than Or. Finish when all three database names are empty, or when
             ' this text line was already handled once. Otherwise the adsorption databases are read
             ' as ltype 2 species.
@@ -411,7 +411,7 @@ Partial Module modMaindrive
                 AdsorptionSpeciesFound = True
             End If
         Else
-            ltype = Input 'Read ltype
+            ltype = firstfield 'Read ltype
 
             'Check whether ltype is recognizable
             If ltype > 6 Then
@@ -423,7 +423,7 @@ Partial Module modMaindrive
                 Exit Sub
             End If
 
-            FileSystem.Input(1, ntype) 'Read ntype
+            Input(1, ntype) 'Read ntype
 
         End If
 120:    If icat = 0 And ntype > 0 And jscolx = 0 Then 'Initialize
@@ -459,7 +459,7 @@ Partial Module modMaindrive
                 End If
                 FileOpen(31, Isodatabase, OpenMode.Input)
                 DBopened = True
-                FileSystem.Input(31, dum4)
+                Input(31, dum4)
             Else
 
                 Dbnamecheck(mAdabase(icat))
@@ -476,7 +476,7 @@ Partial Module modMaindrive
 
                 'NICA has additional compound
                 If Idom = 6 And icat >= 6 Then
-                    FileSystem.Input(31, dum4)
+                    Input(31, dum4)
                 End If
             End If
 
@@ -493,19 +493,19 @@ Partial Module modMaindrive
             mcoltyp = 0
             mark = False
             nexch = 0
-            FileSystem.Input(jcolum, id)
-            FileSystem.Input(jcolum, namedum)
-            FileSystem.Input(jcolum, dhin)
-            FileSystem.Input(jcolum, logkt)
-            FileSystem.Input(jcolum, surftens)
-            FileSystem.Input(jcolum, lk2in)
-            FileSystem.Input(jcolum, spczin)
-            FileSystem.Input(jcolum, dhain)
-            FileSystem.Input(jcolum, dhbin)
-            FileSystem.Input(jcolum, ccve)
-            FileSystem.Input(jcolum, act)
+            Input(jcolum, id)
+            Input(jcolum, namedum)
+            Input(jcolum, dhin)
+            Input(jcolum, logkt)
+            Input(jcolum, surftens)
+            Input(jcolum, lk2in)
+            Input(jcolum, spczin)
+            Input(jcolum, dhain)
+            Input(jcolum, dhbin)
+            Input(jcolum, ccve)
+            Input(jcolum, act)
 
-            FileSystem.Input(jcolum, n)
+            Input(jcolum, n)
             ' An id 0 record still needs every field up to the component count, since these are
             ' read before the check.
             If id = 0 Then GoTo 120
@@ -518,15 +518,15 @@ Partial Module modMaindrive
             End If
 
             For k2 = 1 To n
-                FileSystem.Input(jcolum, adum(k2))
-                FileSystem.Input(jcolum, kxdum(k2))
+                Input(jcolum, adum(k2))
+                Input(jcolum, kxdum(k2))
             Next k2
 
             If mark = True Then
-                FileSystem.Input(jcolum, nexch)
+                Input(jcolum, nexch)
                 For k2 = 1 To nexch
-                    FileSystem.Input(jcolum, qsdum(k2))
-                    FileSystem.Input(jcolum, mexchdum(k2))
+                    Input(jcolum, qsdum(k2))
+                    Input(jcolum, mexchdum(k2))
                 Next k2
             End If
 
