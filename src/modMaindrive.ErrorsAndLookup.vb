@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 Partial Module modMaindrive
 
     '* SUBROUTINE ERREUR
@@ -30,7 +29,7 @@ Partial Module modMaindrive
             End If
             AA = LineInput(13)
             Ermsg = Nothing
-            If VB.Left(AA, 6) = "MV3.10" Then
+            If Left(AA, 6) = "MV3.10" Then
                 Dim ID As Integer = Val(Mid(AA, 8, 2)) '* ID IS THE ERROR CODE
                 Dim IC As Integer = Val(Mid(AA, 11, 2)) '* IC IS NUMBER OF MESSAGE LINES
                 Ierrow = Int(ID)

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 Imports System.Math
 Imports System.IO
 
@@ -23,47 +22,47 @@ Partial Module modMaindrive
 		
         'Read the parameters
 
-        Call VB.FileSystem.Input(1, NICA_version)
+        Input(1, NICA_version)
 
 
         If NICA_version = "NICA-Donnan parameters read from: " Then
             nicatype = "y"
-            Call VB.FileSystem.Input(1, fname1)
-            Call VB.FileSystem.Input(1, fname2)
+            Input(1, fname1)
+            Input(1, fname2)
         ElseIf NICA_version = "NICA-Donnan version FD" Then
             nicatype = "y2"
-            Call VB.FileSystem.Input(1, NICA_version)
-            Call VB.FileSystem.Input(1, fname1)
-            Call VB.FileSystem.Input(1, fname2)
+            Input(1, NICA_version)
+            Input(1, fname1)
+            Input(1, fname2)
         ElseIf NICA_version = "NICA-Donnan version FD " Then
             nicatype = "y3"
             NICA_Susp = True
-            Call VB.FileSystem.Input(1, NICA_version)
-            Call VB.FileSystem.Input(1, fname1)
-            Call VB.FileSystem.Input(1, fname2)
-            Call VB.FileSystem.Input(1, fname3)
-            Call VB.FileSystem.Input(1, fname4)
+            Input(1, NICA_version)
+            Input(1, fname1)
+            Input(1, fname2)
+            Input(1, fname3)
+            Input(1, fname4)
         Else
             nicatype = "n"
-            Call VB.FileSystem.Input(1, fname1)
+            Input(1, fname1)
             If (Countess > 1) Then
                 For ttt = 1 To Countess
                     ' The check stops a name from being prefixed twice.
-                    If VB.Left(Coname(ttt), 3) <> "(6)" Then
-                        If VB.Right(Coname(ttt), 1) = "D" Then Coname(ttt) = "(6)" & Coname(ttt)
+                    If Left(Coname(ttt), 3) <> "(6)" Then
+                        If Right(Coname(ttt), 1) = "D" Then Coname(ttt) = "(6)" & Coname(ttt)
                     End If
                 Next ttt
             End If
         End If
-        Call VB.FileSystem.Input(1, NICA_version)
+        Input(1, NICA_version)
         'tfa concentrations
         If (nicatype = "n") Then
-            Call VB.FileSystem.Input(1, tfa)
+            Input(1, tfa)
             If (mIsolidoption = 1) Then tfa = tfa / mLsratio
             SC_Solcon(6) = tfa
         ElseIf (nicatype = "y") Then
-            Call VB.FileSystem.Input(1, tfa)
-            Call VB.FileSystem.Input(1, tha)
+            Input(1, tfa)
+            Input(1, tha)
             If (mIsolidoption = 1) Then
                 tfa = tfa / mLsratio
                 tha = tha / mLsratio
@@ -71,10 +70,10 @@ Partial Module modMaindrive
             SC_Solcon(6) = tfa
             SC_Solcon(7) = tha
         ElseIf (nicatype = "y2") Or (nicatype = "y3") Then
-            Call VB.FileSystem.Input(1, tfa)
-            Call VB.FileSystem.Input(1, tfa2)
-            Call VB.FileSystem.Input(1, tha)
-            Call VB.FileSystem.Input(1, tha2)
+            Input(1, tfa)
+            Input(1, tfa2)
+            Input(1, tha)
+            Input(1, tha2)
             If (mIsolidoption = 1) Then
                 tfa = tfa / mLsratio
                 tfa2 = tfa2 / mLsratio
@@ -115,18 +114,18 @@ Partial Module modMaindrive
         End If
         'active damagenames
         If (nicatype = "n") Then
-            Call VB.FileSystem.Input(1, NICA_version)
-            Call VB.FileSystem.Input(1, mAdabase(6))
+            Input(1, NICA_version)
+            Input(1, mAdabase(6))
         ElseIf (nicatype = "y") Or (nicatype = "y2") Then
-            Call VB.FileSystem.Input(1, NICA_version)
-            Call VB.FileSystem.Input(1, mAdabase(6))
-            Call VB.FileSystem.Input(1, mAdabase(7))
+            Input(1, NICA_version)
+            Input(1, mAdabase(6))
+            Input(1, mAdabase(7))
         ElseIf (nicatype = "y3") Then
-            Call VB.FileSystem.Input(1, NICA_version)
-            Call VB.FileSystem.Input(1, mAdabase(6))
-            Call VB.FileSystem.Input(1, mAdabase(7))
-            Call VB.FileSystem.Input(1, mAdabase(8))
-            Call VB.FileSystem.Input(1, mAdabase(9))
+            Input(1, NICA_version)
+            Input(1, mAdabase(6))
+            Input(1, mAdabase(7))
+            Input(1, mAdabase(8))
+            Input(1, mAdabase(9))
             ' When FA excess created HA from nothing, the HA name is reused for slot 9.
             If (mAddHA = True) And (mAdabase(9) = vbNullString) Then
                 mAdabase(9) = mAdabase(7)
@@ -134,24 +133,24 @@ Partial Module modMaindrive
 
         End If
         'counterion damagenames & concentrations
-        Call VB.FileSystem.Input(1, NICA_version)
+        Input(1, NICA_version)
         If (nicatype = "n") Then
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(6))
-            Call VB.FileSystem.Input(1, mCounterdabase(6))
+            Input(1, DL_Counterionvalue(6))
+            Input(1, mCounterdabase(6))
         ElseIf (nicatype = "y") Or (nicatype = "y2") Then
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(6))
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(7))
-            Call VB.FileSystem.Input(1, mCounterdabase(6))
-            Call VB.FileSystem.Input(1, mCounterdabase(7))
+            Input(1, DL_Counterionvalue(6))
+            Input(1, DL_Counterionvalue(7))
+            Input(1, mCounterdabase(6))
+            Input(1, mCounterdabase(7))
         ElseIf (nicatype = "y3") Then
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(6))
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(7))
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(8))
-            Call VB.FileSystem.Input(1, DL_Counterionvalue(9))
-            Call VB.FileSystem.Input(1, mCounterdabase(6))
-            Call VB.FileSystem.Input(1, mCounterdabase(7))
-            Call VB.FileSystem.Input(1, mCounterdabase(8))
-            Call VB.FileSystem.Input(1, mCounterdabase(9))
+            Input(1, DL_Counterionvalue(6))
+            Input(1, DL_Counterionvalue(7))
+            Input(1, DL_Counterionvalue(8))
+            Input(1, DL_Counterionvalue(9))
+            Input(1, mCounterdabase(6))
+            Input(1, mCounterdabase(7))
+            Input(1, mCounterdabase(8))
+            Input(1, mCounterdabase(9))
         End If
 
         'Check the database names -> filename + path
@@ -187,7 +186,7 @@ Partial Module modMaindrive
                     Ierr = 14
                     Exit Sub
                 Else
-                    Call VB.FileSystem.FileOpen(15, fname1, VB.OpenMode.Input)
+                    FileOpen(15, fname1, OpenMode.Input)
                 End If
 
             ElseIf (cfn = 7) Then
@@ -195,7 +194,7 @@ Partial Module modMaindrive
                     Ierr = 14
                     Exit Sub
                 Else
-                    Call VB.FileSystem.FileOpen(15, fname2, VB.OpenMode.Input)
+                    FileOpen(15, fname2, OpenMode.Input)
                 End If
 
             ElseIf cfn = 8 Then
@@ -203,7 +202,7 @@ Partial Module modMaindrive
                     Ierr = 14
                     Exit Sub
                 Else
-                    Call VB.FileSystem.FileOpen(15, fname3, VB.OpenMode.Input)
+                    FileOpen(15, fname3, OpenMode.Input)
                 End If
 
             ElseIf cfn = 9 Then
@@ -211,31 +210,31 @@ Partial Module modMaindrive
                     Ierr = 14
                     Exit Sub
                 Else
-                    Call VB.FileSystem.FileOpen(15, fname4, VB.OpenMode.Input)
+                    FileOpen(15, fname4, OpenMode.Input)
                 End If
             End If
 
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, pk1)
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, pk2)
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, NICA_b(cfn))
-            Call VB.FileSystem.Input(15, NICA_version)
+            Input(15, NICA_version)
+            Input(15, NICA_version)
+            Input(15, pk1)
+            Input(15, NICA_version)
+            Input(15, pk2)
+            Input(15, NICA_version)
+            Input(15, NICA_b(cfn))
+            Input(15, NICA_version)
             ' This optional line shifts every following read by two, so its label must match
             ' exactly.
             If NICA_version = "Fixed VD (for solid HA/FA only)" Then
-                Call VB.FileSystem.Input(15, NICA_fvd(cfn))
-                Call VB.FileSystem.Input(15, NICA_version)
+                Input(15, NICA_fvd(cfn))
+                Input(15, NICA_version)
             End If
-            Call VB.FileSystem.Input(15, NICA_p1(cfn))
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, NICA_p2(cfn))
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, NICA_mref1(cfn))
-            Call VB.FileSystem.Input(15, NICA_version)
-            Call VB.FileSystem.Input(15, NICA_mref2(cfn))
+            Input(15, NICA_p1(cfn))
+            Input(15, NICA_version)
+            Input(15, NICA_p2(cfn))
+            Input(15, NICA_version)
+            Input(15, NICA_mref1(cfn))
+            Input(15, NICA_version)
+            Input(15, NICA_mref2(cfn))
             FileClose(15)
             'form concentrations
             If ((cfn = 6) And (nicatype <> "y3")) Or (cfn = 8) Then
@@ -252,18 +251,18 @@ Partial Module modMaindrive
                 mND_concsites(14) = pk2 * SC_Solcon2(7)
             End If
         Next
-        Call VB.FileSystem.Input(1, NICA_version)
-        Call VB.FileSystem.Input(1, SHM_Mode)
+        Input(1, NICA_version)
+        Input(1, SHM_Mode)
         ' The first heterogeneity index is present only under this exact label.
         If NICA_version = "Model mode and heterogeneity indices" Then
-            Call VB.FileSystem.Input(1, mLk2ind(1))
+            Input(1, mLk2ind(1))
         End If
-        Call VB.FileSystem.Input(1, mLk2ind(2))
-        Call VB.FileSystem.Input(1, NICA_version)
-        Call VB.FileSystem.Input(1, NICA_version)
-        Call VB.FileSystem.Input(1, NICA_version)
+        Input(1, mLk2ind(2))
+        Input(1, NICA_version)
+        Input(1, NICA_version)
+        Input(1, NICA_version)
         If Detout = 0 Then
-            VB.FileSystem.WriteLine(6, "NICA-Donnan Model is used in this run")
+            WriteLine(6, "NICA-Donnan Model is used in this run")
         End If
 	End Sub
 	
@@ -277,19 +276,19 @@ Partial Module modMaindrive
 		ReDim DL_Diffuseplace(lDp)
 		ReDim DL_Diffuseplace2(lDp)
 		For ix = 1 To lDp
-			If VB.Right(Namn(ix), 1) = "D" Then
+			If Right(Namn(ix), 1) = "D" Then
 				' The first three characters and the trailing "D" are dropped, e.g. "(6)CaD" gives
 				' "Ca". An entry of 0 means no diffuse counterpart.
-				temp = VB.Right(Namn(ix), Len(Namn(ix)) - 3)
-				temp = VB.Left(temp, Len(temp) - 1)
+				temp = Right(Namn(ix), Len(Namn(ix)) - 3)
+				temp = Left(temp, Len(temp) - 1)
 				For jx = 1 To lDp
 					If (jx <> ix) And temp = Namn(jx) Then
 						DL_Diffuseplace(jx) = ix
 					End If
 				Next jx
-			ElseIf VB.Right(Namn(ix), 4) = "D(s)" Then 
-				temp = VB.Right(Namn(ix), Len(Namn(ix)) - 3)
-				temp = VB.Left(temp, Len(temp) - 4)
+			ElseIf Right(Namn(ix), 4) = "D(s)" Then 
+				temp = Right(Namn(ix), Len(Namn(ix)) - 3)
+				temp = Left(temp, Len(temp) - 4)
 				For jx = 1 To lDp
 					If (jx <> ix) And temp = Namn(jx) Then
 						DL_Diffuseplace2(jx) = ix
@@ -389,7 +388,7 @@ Partial Module modMaindrive
         Dim lDirPos As Short
 
         Try
-            lTest = VB.FileSystem.Dir(dabase)
+            lTest = Dir(dabase)
         Catch ex As IOException
             lTest = vbNullString
         End Try
@@ -400,10 +399,10 @@ Partial Module modMaindrive
             If lDirPos > 0 Then
                 ' lTest keeps the leading backslash, so the result is Rundirectory followed by
                 ' \name.
-                lTest = VB.Mid(dabase, lDirPos)
+                lTest = Mid(dabase, lDirPos)
                 'rundirectory contains the path of main # of CDView
                 dabase = Rundirectory & lTest
-                lTest = VB.FileSystem.Dir(dabase)
+                lTest = Dir(dabase)
             End If
             ' A name without a backslash is not searched in Rundirectory.
             If lTest = vbNullString Then

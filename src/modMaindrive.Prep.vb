@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 Partial Module modMaindrive
     ''' <summary>
     ''' Moves row iss from block l to block ltype of the species table and keeps the block counts in

@@ -1,4 +1,3 @@
-Imports VB = Microsoft.VisualBasic
 Partial Module modMaindrive
 
     ''' <summary>
@@ -157,7 +156,7 @@ Partial Module modMaindrive
                     ' supplies the name printed below.
                     iadyy(mIdxtitr(1))
                     mm = Iady
-                    If mUvalue2(Iprob) <> 0 And VB.Right(Namn(mm), 3) = "(g)" Then
+                    If mUvalue2(Iprob) <> 0 And Right(Namn(mm), 3) = "(g)" Then
                         WriteLine(6, "The fixed log activity of component " + Namn(mm) + " is ", mUvalue2(Iprob))
                     Else
                         WriteLine(6, "The fixed -log activity of component " + Namn(mm) + " is ", mUvalue(Iprob))
@@ -384,16 +383,16 @@ Restart:
         isurf = Nn(1) + Nn(2)
         ReDim DL_Origplace(isurf)
         For i = 1 To isurf
-            If VB.Right(Namn(i), 1) = "D" Or VB.Right(Namn(i), 4) = "D(s)" Then
+            If Right(Namn(i), 1) = "D" Or Right(Namn(i), 4) = "D(s)" Then
                 ' The first three characters are dropped, then the trailing D or D(s). For
                 ' example, "XYZFooD" looks for "Foo". Names ending in D need at least 4 characters
                 ' and those ending in D(s) at least 7, or Left/Right throw. If several names
                 ' match, the last one wins.
-                DL_name = VB.Right(Namn(i), Len(Namn(i)) - 3)
-                If VB.Right(Namn(i), 1) = "D" Then
-                    DL_name = VB.Left(DL_name, Len(DL_name) - 1)
+                DL_name = Right(Namn(i), Len(Namn(i)) - 3)
+                If Right(Namn(i), 1) = "D" Then
+                    DL_name = Left(DL_name, Len(DL_name) - 1)
                 Else
-                    DL_name = VB.Left(DL_name, Len(DL_name) - 4)
+                    DL_name = Left(DL_name, Len(DL_name) - 4)
                 End If
                 For j = 1 To isurf
                     If j <> i And DL_name = Namn(j) Then
@@ -403,7 +402,7 @@ Restart:
             End If
         Next i
         For i = 1 To isurf
-            If (VB.Right(Namn(i), 1) = "D" Or VB.Right(Namn(i), 4) = "D(s)") And DL_Origplace(i) = 0 Then
+            If (Right(Namn(i), 1) = "D" Or Right(Namn(i), 4) = "D(s)") And DL_Origplace(i) = 0 Then
                 Nexclude = Nexclude + 1
                 Newexcl(Nexclude) = Namn(i)
                 Iexcode(Nexclude) = 1
@@ -546,7 +545,7 @@ CheckDuplicate:
         ' redLineVal is used to differentiate between surface species types
         ' for Idq see Gdindex.xls
         ' So idxs of < 12,000,000 are +ve S; > 12,000,000 are -ve S
-        If VB.Right(Namn(i), 5) = "(cat)" Then
+        If Right(Namn(i), 5) = "(cat)" Then
             caty = True
         End If
         If idyt > 12000000 Then

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports VB = Microsoft.VisualBasic
 Partial Module modMaindrive
 	
 	'------------------------------------------------------------------------
@@ -67,7 +66,7 @@ Partial Module modMaindrive
         End If
         For i = 1 To SC_Numads
             If Detout = 0 Then
-                WriteLine(6, "Adsorption model, surface no.: " & VB.Trim(Str(i)), ModelNam(i))
+                WriteLine(6, "Adsorption model, surface no.: " & Trim(Str(i)), ModelNam(i))
             End If
             ' All three record layouts start with the same nine fields. vmt2 adds the database
             ' name and interlayer water ratio, and vmt21 further adds the counterion value and
@@ -176,7 +175,7 @@ Partial Module modMaindrive
 					' The offset of two per surface must match the 998/999 shift in
 					' DL_DifReadSpecies; surface 3 gets Idx(j20)+4.
 					Idx(j) = Idx(j20) + 2 * (neydi - 1)
-					comprefix(j) = "(" & VB.Trim(Str(i)) & ")"
+					comprefix(j) = "(" & Trim(Str(i)) & ")"
 					Gx(j) = Gx(j20)
 					T(j) = T(j20)
 					Reguess(j) = Reguess(j20)
@@ -184,7 +183,7 @@ Partial Module modMaindrive
 					If Idom <> 6 And j21 > 0 Then
 						j = j + 1
 						Idx(j) = Idx(j21) + 2 * (neydi - 1)
-						comprefix(j) = "(" & VB.Trim(Str(i)) & ")"
+						comprefix(j) = "(" & Trim(Str(i)) & ")"
 						Gx(j) = Gx(j21)
 						T(j) = T(j21)
 						Reguess(j) = Reguess(j21)
@@ -621,7 +620,7 @@ Partial Module modMaindrive
                 modTorledor.Dhb(i) = dhb
                 Spcz(i) = zsx
                 Dh(i) = dh1
-                Namn(i) = "(" + VB.Trim(Str(j)) + ")" + stnamex
+                Namn(i) = "(" + Trim(Str(j)) + ")" + stnamex
                 ' The name prefix uses j, not anfang, so second-pass species keep the "(6)" or
                 ' "(7)" prefix and are told apart only by this suffix.
                 If anfang >= 8 Then Namn(i) = Namn(i) + "(s)"
