@@ -13,9 +13,8 @@ Partial Module modMaindrive
         FileOpen(13, "error.dbs", OpenMode.Input)
 
         Dim AA As String
-        Dim I, idum As Integer
+        Dim I As Integer
         Dim Ierrow, Ieccol As Short
-        idum += 1
 
         ' Each record is a header line starting "MV3.10", with the error code in columns 8-9 and
         ' the number of message lines in columns 11-12, followed by exactly that many message
@@ -80,16 +79,16 @@ Partial Module modMaindrive
     Public Sub iadxx(ByRef idtt As Integer)
 
         Dim I As Integer
-        Dim [In] As Boolean = False
+        Dim found As Boolean = False
 
         For I = 1 To Nnn
             If Idx(I) = idtt Then
-                [In] = True
+                found = True
                 Exit For
             End If
         Next I
 
-        If [In] = False Then
+        If found = False Then
             Iadx = 0
         Else
             Iadx = I
@@ -97,7 +96,7 @@ Partial Module modMaindrive
     End Sub
     Public Sub iadyy(ByRef idtt As Integer)
         Dim I, j As Integer
-        Dim [In] As Boolean = False
+        Dim found As Boolean = False
 
         ' The search covers the six Nn groups together. Iady is 0 when they are empty or idtt is
         ' absent.
@@ -109,11 +108,11 @@ Partial Module modMaindrive
 
         For I = 1 To j
             If Idy(I) = idtt Then
-                [In] = True
+                found = True
                 Exit For
             End If
         Next I
-        If [In] = False Then
+        If found = False Then
             Iady = 0
         Else
             Iady = I
