@@ -1834,8 +1834,8 @@ Module modGuess
     ''' </summary>
     Public Sub ion_str()
         ' calculates ionic strength
-        Dim junk, junk2 As Single
-        Dim i, icl, kz, [on], ISsibl, ISsifi As Integer
+        Dim logc, zeff As Single
+        Dim i, icl, kz, ISdomfirst, ISsibl, ISsifi As Integer
         Dim Y, Xsum As Double
 
         icl = nn(1) + nn(2)
@@ -1843,11 +1843,11 @@ Module modGuess
         ISsibl = nn(1) + nn(2) + nn(3)
         ' Ids 1440000 to 1499999 are kept out of the log-concentration sum below and out of
         ' mIdypass.
-        [on] = 1440000
+        ISdomfirst = 1440000
         ISsifi = 1499999
         ' mIdypass is filled on the first iteration only and reused afterwards.
         If iter = 1 Then
-            Call idypassfill([on], ISsifi)
+            Call idypassfill(ISdomfirst, ISsifi)
         End If
 
         ' With isopt 1 the ionic strength comes from fions on the first iteration and is not
@@ -1859,21 +1859,21 @@ Module modGuess
 
         Else
             For i = 1 To icl
-                If Not (idy(i) >= [on] And idy(i) <= ISsifi) Then
-                    junk = gk(i)
+                If Not (idy(i) >= ISdomfirst And idy(i) <= ISsifi) Then
+                    logc = gk(i)
                     For kz = 1 To jmax(i)
                         ' log c = log K + sum of stoichiometry times component log activity, over
                         ' the sparse columns built by pointer.
-                        junk = junk + a(i, jpta(i, kz)) * gx(jpta(i, kz))
+                        logc = logc + a(i, jpta(i, kz)) * gx(jpta(i, kz))
                     Next kz
                     ' Clamping keeps 10 ^ gc inside Double range, well below about 1.8e308 and
                     ' well above underflow.
-                    If junk < -200 Then
+                    If logc < -200 Then
                         gc(i) = -200
-                    ElseIf junk > 300 Then
+                    ElseIf logc > 300 Then
                         gc(i) = 300
                     Else
-                        gc(i) = junk
+                        gc(i) = logc
                     End If
                     C(i) = 10 ^ (gc(i))
                 End If
@@ -1888,7 +1888,7 @@ Module modGuess
             Next i
             If idom > 0.5 And idom < 4.5 Then
                 For i = 1 To icl
-                    If idy(i) >= [on] And idy(i) <= ISsifi Then
+                    If idy(i) >= ISdomfirst And idy(i) <= ISsifi Then
                         Call GAU_composit(i, GAU_Gclig)
                         gc(i) = GAU_Gclig
                         C(i) = 10 ^ (GAU_Gclig)
@@ -1902,13 +1902,13 @@ Module modGuess
                         ' DOM species count through GAU_Domr only when their charge is variable.
                         If idy(i) >= 144 And idy(i) <= 149 Then
                             If GAU_Domchrg = "VARIABLE" Then
-                                Y = C(i) / GAU_Domr : junk2 = spcz(i)
+                                Y = C(i) / GAU_Domr : zeff = spcz(i)
                             Else
                                 GoTo ISnotdom
                             End If
-                        ElseIf idy(i) >= [on] And idy(i) <= ISsifi Then
+                        ElseIf idy(i) >= ISdomfirst And idy(i) <= ISsifi Then
                             If GAU_Domchrg = "VARIABLE" Then
-                                Y = C(i) / GAU_Domr : junk2 = spcz(i)
+                                Y = C(i) / GAU_Domr : zeff = spcz(i)
                             Else
                                 GoTo ISnotdom
                             End If
@@ -1917,13 +1917,13 @@ Module modGuess
 ' nothing to the sum.
 ISnotdom:
                             If Not mIdypass(i) Then GoTo ion_strP3
-                            junk2 = spcz(i)
+                            zeff = spcz(i)
                             ' Humic charges are scaled here. For example, z -3 with SHM_DissFArat
                             ' 0.5 and SHM_Gelfraction(6) 0.2 becomes -1.2, which adds 1.44 * c.
-                            If ((idy(i) >= 1101 And idy(i) <= 1199) Or (idy(i) >= 11000000 And idy(i) <= 11999999)) Then junk2 = spcz(i) * SHM_DissFArat * (1 - SHM_Gelfraction(6))
+                            If ((idy(i) >= 1101 And idy(i) <= 1199) Or (idy(i) >= 11000000 And idy(i) <= 11999999)) Then zeff = spcz(i) * SHM_DissFArat * (1 - SHM_Gelfraction(6))
                             Y = C(i)
                         End If
-                        Xsum = Xsum + Y * junk2 * junk2
+                        Xsum = Xsum + Y * zeff * zeff
                     End If
 ion_strP3:
                 End If
@@ -2298,43 +2298,43 @@ act_coef_P3:
     ''' The array covers all six blocks.
     ''' </summary>
     Public Sub idypassfill(ByRef id1 As Integer, ByRef id2 As Integer)
-        Dim junk, [on] As Integer
+        Dim i, nrows As Integer
 
 
-        [on] = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
-        ReDim mIdypass([on])
-        For junk = 1 To [on]
-            mIdypass(junk) = True
+        nrows = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
+        ReDim mIdypass(nrows)
+        For i = 1 To nrows
+            mIdypass(i) = True
 
-            If idy(junk) >= 127 And idy(junk) <= 129 Then mIdypass(junk) = False
+            If idy(i) >= 127 And idy(i) <= 129 Then mIdypass(i) = False
 
-            If idy(junk) >= 811 And idy(junk) <= 859 Then mIdypass(junk) = False
+            If idy(i) >= 811 And idy(i) <= 859 Then mIdypass(i) = False
 
-            If idy(junk) = 1100 Or idy(junk) = 1340 Then mIdypass(junk) = False
+            If idy(i) = 1100 Or idy(i) = 1340 Then mIdypass(i) = False
 
-            If idy(junk) = 1201 Or (idy(junk) >= 1211 And idy(junk) < 1299) Then mIdypass(junk) = False
-            If idy(junk) >= 1301 And idy(junk) <= 1359 Then mIdypass(junk) = False
-            If idy(junk) >= 1398 And idy(junk) <= 1410 Then mIdypass(junk) = False
-            If idy(junk) = 2 Then mIdypass(junk) = False
+            If idy(i) = 1201 Or (idy(i) >= 1211 And idy(i) < 1299) Then mIdypass(i) = False
+            If idy(i) >= 1301 And idy(i) <= 1359 Then mIdypass(i) = False
+            If idy(i) >= 1398 And idy(i) <= 1410 Then mIdypass(i) = False
+            If idy(i) = 2 Then mIdypass(i) = False
 
-            If Right(namn(junk), 1) = "D" Or Right(namn(junk), 4) = "D(s)" Then mIdypass(junk) = False
+            If Right(namn(i), 1) = "D" Or Right(namn(i), 4) = "D(s)" Then mIdypass(i) = False
 
-            If idy(junk) >= 1270000 And idy(junk) <= 1299999 Then mIdypass(junk) = False
+            If idy(i) >= 1270000 And idy(i) <= 1299999 Then mIdypass(i) = False
 
-            If idy(junk) >= 8110000 And idy(junk) <= 8599999 Then mIdypass(junk) = False
+            If idy(i) >= 8110000 And idy(i) <= 8599999 Then mIdypass(i) = False
 
-            If idy(junk) >= 9990000 And idy(junk) <= 9999999 Then mIdypass(junk) = False
-            If idy(junk) >= 12000000 And idy(junk) <= 12999999 And SHM_Mode = "Suspension" Then mIdypass(junk) = False
-            If idy(junk) >= 13010000 And idy(junk) <= 13599999 Then mIdypass(junk) = False
-            If idy(junk) >= 13980000 And idy(junk) <= 13999999 Then mIdypass(junk) = False
+            If idy(i) >= 9990000 And idy(i) <= 9999999 Then mIdypass(i) = False
+            If idy(i) >= 12000000 And idy(i) <= 12999999 And SHM_Mode = "Suspension" Then mIdypass(i) = False
+            If idy(i) >= 13010000 And idy(i) <= 13599999 Then mIdypass(i) = False
+            If idy(i) >= 13980000 And idy(i) <= 13999999 Then mIdypass(i) = False
 
             '  don't bother with dom species that are calculated thru chelation algorithm
 
-            If idy(junk) >= 144 And idy(junk) <= 149 Then mIdypass(junk) = False
+            If idy(i) >= 144 And idy(i) <= 149 Then mIdypass(i) = False
 
-            If idy(junk) >= id1 And idy(junk) <= id2 Then mIdypass(junk) = False
+            If idy(i) >= id1 And idy(i) <= id2 Then mIdypass(i) = False
 
-        Next junk
+        Next i
 
     End Sub
     ''' <summary>
@@ -2344,24 +2344,24 @@ act_coef_P3:
     Public Sub SIT_param()
         Dim Osum As Single
         Dim Id1, Ip1 As Integer
-        Dim On1, [on], Ian1, Ianp, Ij As Integer
-        Dim HLD As Single
-        Dim JUNK4, UPA, UPB As String
+        Dim On1, nrows, Ian1, Ianp, Ij As Integer
+        Dim epsilon As Single
+        Dim name1, source, name2 As String
 
 
-        [on] = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
-        ReDim Sitparam([on], [on])
-        Dim chktr([on], [on]) As Boolean
+        nrows = nn(1) + nn(2) + nn(3) + nn(4) + nn(5) + nn(6)
+        ReDim Sitparam(nrows, nrows)
+        Dim chktr(nrows, nrows) As Boolean
         Id1 = 1440000
         Ip1 = 1499999
         If iter = 1 Then Call idypassfill(Id1, Ip1)
-        For Ij = 1 To [on]
+        For Ij = 1 To nrows
             If idy(Ij) > 1110 And idy(Ij) < 1199 Then GoTo 1550
             If idy(Ij) > 1210 And idy(Ij) < 1299 Then GoTo 1550
             If idy(Ij) = 1101 Then GoTo 1550
             If idy(Ij) >= 11000000 And idy(Ij) <= 12999999 Then GoTo 1550
             If mIdypass(Ij) Then
-                For Ianp = 1 To [on]
+                For Ianp = 1 To nrows
                     If idy(Ianp) > 1110 And idy(Ianp) < 1199 Then GoTo 1500
                     If idy(Ianp) > 1210 And idy(Ianp) < 1299 Then GoTo 1500
                     If idy(Ianp) = 1101 Then GoTo 1500
@@ -2397,19 +2397,19 @@ act_coef_P3:
 
         For Ip1 = 1 To 4000
             If EOF(34) Then Exit For
-            Input(34, JUNK4)
-            Input(34, UPB)
-            Input(34, HLD)
-            Input(34, UPA)
-            For On1 = 1 To [on]
+            Input(34, name1)
+            Input(34, name2)
+            Input(34, epsilon)
+            Input(34, source)
+            For On1 = 1 To nrows
                 ' Names are matched against namn. Only the first matching pair is set before the
                 ' next record is read, and the value goes into both (i, j) and (j, i).
-                If JUNK4 = namn(On1) Then
-                    For Ian1 = 1 To [on]
-                        If UPB = namn(Ian1) Then
-                            Sitparam(On1, Ian1) = HLD
+                If name1 = namn(On1) Then
+                    For Ian1 = 1 To nrows
+                        If name2 = namn(Ian1) Then
+                            Sitparam(On1, Ian1) = epsilon
                             chktr(On1, Ian1) = True
-                            Sitparam(Ian1, On1) = HLD
+                            Sitparam(Ian1, On1) = epsilon
                             chktr(Ian1, On1) = True
                             GoTo 100
                         End If
