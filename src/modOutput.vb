@@ -722,18 +722,18 @@ Nästa_tgering:
 												Mgsitconcdiss = Mgsitconcdiss + B(isorspc, idi) * C(isorspc) * (1 - SHM_Fractnsb(idi))
 
 											Else
-												Dim XXX As Integer
-												Dim Yyy As Integer
+												Dim siteid As Integer
+												Dim sitecol As Integer
 												' The first four digits of the species id name the
 												' humic site component; for example id 11120345
 												' gives 1112, iadxx(1112) leaves that component's
 												' index in Iadx, and its SHM_Fractnsb decides the
 												' split.
-												XXX = CInt(Val(Left(CStr(Idy(isorspc)), 4)))
-												iadxx(XXX)
-												Yyy = Iadx
-												Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc) * SHM_Fractnsb(Yyy)
-												Mgsitconcdiss = Mgsitconcdiss + B(isorspc, idi) * C(isorspc) * (1 - SHM_Fractnsb(Yyy))
+												siteid = Val(Left(Idy(isorspc), 4))
+												iadxx(siteid)
+												sitecol = Iadx
+												Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc) * SHM_Fractnsb(sitecol)
+												Mgsitconcdiss = Mgsitconcdiss + B(isorspc, idi) * C(isorspc) * (1 - SHM_Fractnsb(sitecol))
 											End If
 										ElseIf (((Idy(isorspc) >= 8110000) And (Idy(isorspc) <= 8599999)) Or ((Idy(isorspc) >= 13010000) And (Idy(isorspc) <= 13399999))) Then
 											Mgsitconc = Mgsitconc + B(isorspc, idi) * C(isorspc)

@@ -468,7 +468,7 @@ Precn:
         Dim nno As Integer, nnyc As Integer
         Dim iash As Integer
         Dim iaso As Short
-        Dim iasp(24) As Integer, iasq(24) As Integer, dummy(24) As Integer
+        Dim iasp(24) As Integer, iasq(24) As Integer, bufferid(24) As Integer
         Dim i As Integer
         Dim m As Integer, iz As Integer
         Dim mmm As String
@@ -501,7 +501,7 @@ Precn:
             End If
         Next j2q
         nl2 = i
-        Array.Clear(dummy, 0, dummy.Length)
+        Array.Clear(bufferid, 0, bufferid.Length)
         Imin = 0
         xtord = 0.0R
         nz = 0
@@ -513,7 +513,7 @@ Precn:
                     Call iadyy(Idepend(i, 1))
                     nz = nz + 1
                     ssssi(nz) = C(Iady)
-                    dummy(nz) = Idepend(i, 1)
+                    bufferid(nz) = Idepend(i, 1)
                     GoTo 105
                 End If
             Next i
@@ -543,7 +543,7 @@ Precn:
             End If
 
         ElseIf nl = 1 Then
-            Call iadyy(dummy(1))
+            Call iadyy(bufferid(1))
             Imin = Iady
         ElseIf nl >= 2 Then
             ' totsat weighs each solid's amount by its positive coefficients on non-open
@@ -552,7 +552,7 @@ Precn:
             For nz = 1 To nl
                 totsat(nz) = 0.0R
 
-                Call iadyy(dummy(nz))
+                Call iadyy(bufferid(nz))
                 j2j = Iady
                 For m = 1 To Nnn
                     mmm = "n"
@@ -567,12 +567,12 @@ Precn:
                 Next m
             Next
             xtord = totsat(1)
-            Call iadyy(dummy(1))
+            Call iadyy(bufferid(1))
             If Iady <> 0 Then Imin = Iady
             For nz = 1 To nl
                 If totsat(nz) < xtord Then
                     xtord = totsat(nz)
-                    Call iadyy(dummy(nz))
+                    Call iadyy(bufferid(nz))
                     Imin = Iady
                 End If
             Next

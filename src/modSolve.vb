@@ -63,7 +63,7 @@ Module modSolve
 	''' when retries run out.
 	''' </summary>
 	Sub solve()
-		Dim Bigb As Boolean 'not used
+		Dim Bigb As Boolean
 		Dim l, nromteer, nromte As Integer
 		Dim test As String
 		Dim nromco As Short
